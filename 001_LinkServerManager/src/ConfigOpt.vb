@@ -9,6 +9,14 @@ Public Class ConfigOpt
             Return mConfigFileName
         End Get
     End Property
+    ''' <summary>
+    ''' Every setting, one row each with the columns Name and Value.
+    ''' </summary>
+    Public Shared ReadOnly Property Options() As DataTable
+        Get
+            Return DSoptions.Tables("ConfigValues")
+        End Get
+    End Property
     Public Shared Sub Initialize(ByVal ConfigFile As String)
         mConfigFileName = ConfigFile
         DSoptions = New DataSet("ConfigOpt")

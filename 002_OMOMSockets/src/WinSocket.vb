@@ -115,6 +115,11 @@ Public Class WinSocket
         End If
         Authenticated = False
         Try
+            ' What is already queued, such as a last reply, gets up to a second to go out first.
+            Dim until As Date = Now.AddSeconds(1)
+            Do While WriteQueueCount() > 0 AndAlso Now < until AndAlso _connection IsNot Nothing AndAlso _connection.Connected
+                Thread.Sleep(10)
+            Loop
             If _connection Is Nothing = False Then
                 _connection.Shutdown(SocketShutdown.Both)
                 _connection.Close()

@@ -1,9 +1,9 @@
 Imports System.Text
-Imports BELREDOR.OMCommon
-Imports BELREDOR.OMCommon.Func
-Imports BELREDOR.OMUser
+Imports OM.OMCommon
+Imports OM.OMCommon.Func
+Imports OM.OMUser
 Imports System.Net.Sockets
-Imports BELREDOR.OMSockets
+Imports OM.OMSockets
 Imports System.Threading
 Imports System.IO
 
@@ -434,6 +434,7 @@ Public Class LSUserCollection
     Public Shared Sub Init()
         _users = New SafeDictionary(Of Integer, User)
         _rusers = New SafeDictionary(Of String, User)
+        _userCollection = New Hashtable
     End Sub
 
     ''' <summary>
@@ -529,6 +530,8 @@ Public Class LSUserCollection
             Next
             _users.Clear()
             _rusers.Clear()
+            _userCollection.Clear()
+            _userCollection = Nothing
         Catch ex As Exception
 
         End Try

@@ -4,22 +4,13 @@ Imports OM.OMUser
 Imports OM.OMSockets
 
 ''' <summary>
-''' Shared map from each connection to its user. Init must run before Add or Remove, because
-''' SyncLock on Nothing throws.
+''' Shared map from each connection to its user, the part of LSUserCollection keyed by
+''' connection. Init must run before Add or Remove, because SyncLock on Nothing throws.
 ''' </summary>
-Public Class LSUserCollection
+Partial Public Class LSUserCollection
 
     Private Shared _userCollection As Hashtable
 
-    Public Shared Sub Init()
-        _userCollection = New Hashtable
-    End Sub
-    Public Shared Sub Dispose()
-        If _userCollection IsNot Nothing Then
-            _userCollection.Clear()
-        End If
-        _userCollection = Nothing
-    End Sub
     Public Shared Sub Add(ByVal s As OMConnection, ByVal u As User)
         SyncLock _userCollection
             ' A duplicate connection is ignored, and the first user stored for it is kept.

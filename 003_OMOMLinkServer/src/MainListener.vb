@@ -317,10 +317,10 @@ Friend Class MainListener
         Try
             ' /* Broadcast if LS is running */
             Dim bin() As Byte = StringToBytes(Convert.ToChar(18))
-            ' Sends one byte, char 18, to the limited broadcast address on port 14110. A failure
-            ' is only printed.
+            ' Sends one byte, char 18, to BroadcastIP (the limited broadcast address unless ls.cfg
+            ' names another) on port 14110. A failure is only printed.
             Dim conn As New UdpClient
-            conn.Send(bin, bin.Length, "255.255.255.255", 14110)
+            conn.Send(bin, bin.Length, ConfigOpt.GetOption("BroadcastIP", "255.255.255.255"), 14110)
             conn.Close()
 
         Catch ex As Exception

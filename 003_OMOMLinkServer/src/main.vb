@@ -1,7 +1,7 @@
-Imports BELREDOR.OMCommon
-Imports BELREDOR.OMLS
-Imports BELREDOR.OMUser
-Imports BELREDOR.OMSockets
+Imports OM.OMCommon
+Imports OM.OMLS
+Imports OM.OMUser
+Imports OM.OMSockets
 
 ''' <summary>
 ''' Start and stop only hand off to the shared listener.
@@ -17,6 +17,19 @@ Public Class main
     Public Sub StopServer()
 
         MainListener.EndListen()
+    End Sub
+
+    ''' <summary>
+    ''' The program's start: runs the server until Ctrl+C stops it.
+    ''' </summary>
+    Public Shared Sub Main()
+        Dim server As New main
+        AddHandler Console.CancelKeyPress, Sub(sender, e)
+                                               e.Cancel = True
+                                               server.StopServer()
+                                           End Sub
+        server.Start()
+        Thread.Sleep(Timeout.Infinite)
     End Sub
 
 End Class

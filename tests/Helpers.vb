@@ -1,0 +1,185 @@
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
+''' <summary>
+''' A test's client: connects to 127.0.0.1, sends text or frames, and keeps all it receives.
+''' </summary>
+Public Class ChatClient
+    Implements IDisposable
+
+    Public Shared ReadOnly Latin As System.Text.Encoding = System.Text.Encoding.GetEncoding("ISO-8859-1")
+    Private ReadOnly _tcp As New TcpClient
+    Private ReadOnly _got As New List(Of Byte)
+    Public Id As String
+
+    Public Sub New(ByVal port As Integer, Optional ByVal first As String = Nothing)
+        _tcp.Connect(IPAddress.Loopback, port)
+        Dim reader As New Thread(AddressOf Read) With {.IsBackground = True}
+        reader.Start()
+        If first IsNot Nothing Then SendText(first)
+    End Sub
+
+    Public Property Closed As Boolean
+
+    Private Sub Read()
+        Dim b(65535) As Byte
+        Try
+            Do
+                Dim n As Integer = _tcp.GetStream().Read(b, 0, b.Length)
+                If n = 0 Then Exit Do
+                SyncLock _got
+                    _got.AddRange(b.Take(n))
+                End SyncLock
+            Loop
+        Catch
+        End Try
+        Closed = True
+    End Sub
+
+    Public ReadOnly Property Bytes As Byte()
+        Get
+            SyncLock _got
+                Return _got.ToArray()
+            End SyncLock
+        End Get
+    End Property
+
+    Public ReadOnly Property Text As String
+        Get
+            Return Latin.GetString(Bytes)
+        End Get
+    End Property
+
+    Public Sub Clear()
+        SyncLock _got
+            _got.Clear()
+        End SyncLock
+    End Sub
+
+    Public Sub SendBytes(ByVal b() As Byte)
+        _tcp.GetStream().Write(b, 0, b.Length)
+    End Sub
+
+    Public Sub SendText(ByVal s As String)
+        SendBytes(Latin.GetBytes(s))
+    End Sub
+
+    ''' <summary>
+    ''' A frame after login: destination length, destination, frame length, flag, data.
+    ''' </summary>
+    Public Sub SendFrame(ByVal dest As String, ByVal flag As Integer, ByVal data As String)
+        Dim d() As Byte = Latin.GetBytes(dest), m() As Byte = Latin.GetBytes(data)
+        Dim f As New List(Of Byte) From {CByte(d.Length >> 8), CByte(d.Length And 255)}
+        f.AddRange(d)
+        f.AddRange({CByte((m.Length + 1) >> 8), CByte((m.Length + 1) And 255), CByte(flag)})
+        f.AddRange(m)
+        SendBytes(f.ToArray())
+    End Sub
+
+    ''' <summary>
+    ''' Waits until what was received contains s, and returns all of it.
+    ''' </summary>
+    Public Function WaitFor(ByVal s As String, Optional ByVal ms As Integer = 5000) As String
+        Dim until As Date = Now.AddMilliseconds(ms)
+        Do Until Text.Contains(s) OrElse Now > until
+            Thread.Sleep(20)
+        Loop
+        Assert.Contains(s, Text)
+        Return Text
+    End Function
+
+    Public Function WaitClosed(Optional ByVal ms As Integer = 5000) As Boolean
+        Dim until As Date = Now.AddMilliseconds(ms)
+        Do Until Closed OrElse Now > until
+            Thread.Sleep(20)
+        Loop
+        Return Closed
+    End Function
+
+    ''' <summary>
+    ''' Logs in as user@host and keeps the id the server gives ("1_N").
+    ''' </summary>
+    Public Shared Function Login(ByVal user As String, Optional ByVal host As String = "pc1", Optional ByVal display As String = Nothing, Optional ByVal group As String = "staff") As ChatClient
+        Dim c As New ChatClient(OM.OMLinkServer.Constants.LINK_SERVER_PORT, ChrW(2) & String.Join("^", {host, "127.0.0.1", user, If(display, user), group, "f5", "Online", "t7", "f8", "f9", "f10", "f11"}))
+        Dim reply As String = c.WaitFor(ChrW(15))
+        c.Id = reply.Substring(reply.IndexOf(ChrW(15)) + 1).Split("^"c)(0)
+        c.WaitFor(ChrW(163))
+        Return c
+    End Function
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        _tcp.Close()
+    End Sub
+End Class
+
+''' <summary>
+''' The link server run from its start in a folder of its own, under a pseudo-terminal so that
+''' Ctrl+C reaches it as it does from a console.
+''' </summary>
+Public Class ServerProcess
+    Implements IDisposable
+
+    Public Shared ReadOnly Exe As String = GetType(OM.OMLinkServer.main).Assembly.Location
+    Public ReadOnly Dir As String = Path.Combine(Path.GetTempPath(), "ls" & Guid.NewGuid().ToString("N"))
+    Private ReadOnly _p As Process
+    Private ReadOnly _out As New Text.StringBuilder
+
+    ''' <summary>
+    ''' settings are "Name=Value"; Mode C, IP ALL and BroadcastIP 127.0.0.1 come first.
+    ''' </summary>
+    Public Sub New(ParamArray settings() As String)
+        Directory.CreateDirectory(Dir)
+        LinkServerManager.ConfigOpt.Initialize(Path.Combine(Dir, "ls.cfg"))
+        For Each s In {"Mode=C", "IP=ALL", "BroadcastIP=127.0.0.1"}.Concat(settings)
+            LinkServerManager.ConfigOpt.SetOption(s.Split("="c)(0), s.Substring(s.IndexOf("="c) + 1))
+        Next
+        LinkServerManager.ConfigOpt.Store()
+        Dim psi As New ProcessStartInfo("script", "-qfec ""mono '" & Exe & "'"" /dev/null") With {
+            .WorkingDirectory = Dir, .UseShellExecute = False, .RedirectStandardInput = True, .RedirectStandardOutput = True}
+        psi.EnvironmentVariables("MONO_IOMAP") = "all"
+        _p = Process.Start(psi)
+        AddHandler _p.OutputDataReceived, Sub(s, e)
+                                              SyncLock _out
+                                                  _out.AppendLine(e.Data)
+                                              End SyncLock
+                                          End Sub
+        _p.BeginOutputReadLine()
+        WaitOutput("Listen IP", 15000)
+    End Sub
+
+    Public ReadOnly Property Output As String
+        Get
+            SyncLock _out
+                Return _out.ToString()
+            End SyncLock
+        End Get
+    End Property
+
+    Public Function WaitOutput(ByVal s As String, Optional ByVal ms As Integer = 5000) As String
+        Dim until As Date = Now.AddMilliseconds(ms)
+        Do Until Output.Contains(s) OrElse Now > until
+            Thread.Sleep(50)
+        Loop
+        Assert.Contains(s, Output)
+        Return Output
+    End Function
+
+    ''' <summary>
+    ''' Presses Ctrl+C and returns the exit code.
+    ''' </summary>
+    Public Function CtrlC() As Integer
+        _p.StandardInput.Write(ChrW(3))
+        _p.StandardInput.Flush()
+        Assert.True(_p.WaitForExit(15000), "the server did not stop")
+        Return _p.ExitCode
+    End Function
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        If Not _p.HasExited Then
+            Try
+                CtrlC()
+            Catch
+                _p.Kill()
+            End Try
+        End If
+    End Sub
+End Class
