@@ -99,7 +99,7 @@ Public Class ChatClient
     ''' Logs in as user@host and keeps the id the server gives ("1_N").
     ''' </summary>
     Public Shared Function Login(ByVal user As String, Optional ByVal host As String = "pc1", Optional ByVal display As String = Nothing, Optional ByVal group As String = "staff") As ChatClient
-        Dim c As New ChatClient(OM.OMLinkServer.Constants.LINK_SERVER_PORT, ChrW(2) & String.Join("^", {host, "127.0.0.1", user, If(display, user), group, "f5", "Online", "t7", "f8", "f9", "f10", "f11"}))
+        Dim c As New ChatClient(OM.OMLinkServer.Constants.LINK_SERVER_PORT, ChrW(2) & String.Join("^", {host, "127.0.0.1", user, If(display, user), group, "Online", "t6", "f7", "f8", "f9", "f10", "f11"}))
         Dim reply As String = c.WaitFor(ChrW(15))
         c.Id = reply.Substring(reply.IndexOf(ChrW(15)) + 1).Split("^"c)(0)
         c.WaitFor(ChrW(163))
@@ -118,7 +118,7 @@ End Class
 Public Class ServerProcess
     Implements IDisposable
 
-    Public Shared ReadOnly Exe As String = GetType(OM.OMLinkServer.main).Assembly.Location
+    Public Shared ReadOnly Exe As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "OMOMLinkServer.exe")
     Public ReadOnly Dir As String = Path.Combine(Path.GetTempPath(), "ls" & Guid.NewGuid().ToString("N"))
     Private ReadOnly _p As Process
     Private ReadOnly _out As New Text.StringBuilder
