@@ -144,7 +144,7 @@ Namespace Global.OM.OMUser
                 If _file IsNot Nothing Then _file.Dispose()
             End SyncLock
             _waitTimer.Dispose()
-            _owner.RemoveFileSendQueue(FileKey)
+            If _owner.GetFileRouter(FileKey) Is Me Then _owner.RemoveFileSendQueue(FileKey)
             If Not abort Then Exit Sub
             If _file IsNot Nothing Then File.Delete(FileName)
             If _fromUser IsNot Nothing Then _fromUser.CloseConnection()

@@ -73,8 +73,13 @@ Namespace Global.OM.OMUser
             _fileSendQueue.Add(fr.FileKey, fr)
         End Sub
 
+        ''' <summary>
+        ''' Drops a queued transfer, which then waits for no one any more.
+        ''' </summary>
         Public Sub RemoveFileSendQueue(ByVal key As String)
+            Dim fr As FileRouter = GetFileRouter(key)
             _fileSendQueue.Remove(key)
+            If fr IsNot Nothing Then fr.CloseTransfer(False)
         End Sub
 
         Public Function GetFileRouter(ByVal key As String) As FileRouter

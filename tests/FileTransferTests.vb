@@ -1,0 +1,108 @@
+''' <summary>
+''' Files between local users and offline files, run from the server's start.
+''' </summary>
+Public Class FileTransferTests
+    Private Shared ReadOnly C As Func(Of Integer, String) = Function(n) ChrW(n).ToString()
+    Private Shared ReadOnly Port As Integer = OM.OMLinkServer.Constants.LINK_SERVER_PORT
+    Private Shared ReadOnly Content As String = String.Concat(Enumerable.Range(0, 5000).Select(Function(i) ChrW(i Mod 256)))
+
+    Private Shared Function UserId(ByVal c As ChatClient) As String
+        Return c.Id.Split("_"c)(1)
+    End Function
+
+    ''' <summary>
+    ''' Joins the data of the FPack chunks (2-byte length, 3-byte position, data) in b.
+    ''' </summary>
+    Private Shared Function Unpack(ByVal b() As Byte) As String
+        Dim sb As New System.Text.StringBuilder, i As Integer = 0
+        Do While i + 5 <= b.Length
+            Dim n As Integer = b(i) * 256 + b(i + 1)
+            sb.Append(ChatClient.Latin.GetString(b, i + 5, n))
+            i += 5 + n
+        Loop
+        Return sb.ToString()
+    End Function
+
+    Private Shared Sub WaitUntil(ByVal condition As Func(Of Boolean), Optional ByVal ms As Integer = 5000)
+        Dim until As Date = Now.AddMilliseconds(ms)
+        Do Until condition() OrElse Now > until
+            Thread.Sleep(20)
+        Loop
+        Assert.True(condition())
+    End Sub
+
+    <Fact>
+    Public Sub ALocalFileReachesEveryRecipientWholeAndLeavesTheSendersQueue()
+        Using server As New ServerProcess(), a = ChatClient.Login("ann"), b = ChatClient.Login("bob"), c2 = ChatClient.Login("cat")
+            Dim offer As String = C(21) & "x^notes.txt^" & Content.Length & "^k1;"
+            a.SendFrame(UserId(b) & "," & UserId(c2) & "|" & a.Id & "|k1", 14, offer)
+            b.WaitFor(offer)
+            c2.WaitFor(offer)
+            Using rb As New ChatClient(Port, C(113) & UserId(a) & "|" & b.Id & "|k1"), rc As New ChatClient(Port, C(113) & UserId(a) & "|" & c2.Id & "|k1")
+                a.WaitFor(C(38) & "k1;")
+                Using sender As New ChatClient(Port, C(37) & UserId(a) & "|k1;")
+                    sender.WaitFor(C(114) & ";")
+                    sender.SendText(Content)
+                    WaitUntil(Function() rb.Text.Length >= Content.Length AndAlso rc.Text.Length >= Content.Length)
+                    Assert.Equal(Content, rb.Text)
+                    Assert.Equal(Content, rc.Text)
+                End Using
+                Using late As New ChatClient(Port, C(37) & UserId(a) & "|k1;")
+                    late.WaitFor("Transfer failed!")
+                End Using
+            End Using
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ASenderWhoseRecipientDoesNotAcceptIsToldNoWhenTheWaitEnds()
+        Using server As New ServerProcess(), a = ChatClient.Login("ann"), b = ChatClient.Login("bob")
+            a.SendFrame(UserId(b) & "|" & a.Id & "|k2", 14, C(21) & "x^notes.txt^10^k2;")
+            b.WaitFor("notes.txt")
+            Thread.Sleep(15000)
+            Assert.DoesNotContain(C(95) & "k2;", a.Text)
+            a.WaitFor(C(95) & "k2;", 10000)
+            Assert.DoesNotContain(C(38) & "k2;", a.Text)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub AnOfflineFileIsStoredThenOfferedAndDeliveredWholeAtTheNextLogin()
+        Using server As New ServerProcess(), a = ChatClient.Login("ann")
+            ' The offline-file request is split at ^: field 1 is the stored name, 2 the length, 3 the key.
+            a.SendFrame("cat@pc2|x", 18, "x^F@D@note@D@report.txt^" & Content.Length & "^o1")
+            a.WaitFor(C(38) & "o1;")
+            Using sender As New ChatClient(Port, C(37) & UserId(a) & "|o1;")
+                sender.WaitFor(C(114) & ";")
+                sender.SendText(Content)
+                Dim stored As String = Path.Combine(server.Dir, "OfflineMessages", "cat@pc2", "File", "ann@D@F@D@note@D@report.txt")
+                WaitUntil(Function() File.Exists(stored) AndAlso New FileInfo(stored).Length = Content.Length)
+            End Using
+            Using c2 = ChatClient.Login("cat", "pc2")
+                Dim offer As String = c2.WaitFor("^report.txt^" & Content.Length & "^")
+                Assert.Contains(C(36) & "1_ann^report.txt^", offer)
+                Dim key As String = offer.Substring(offer.IndexOf("^report.txt^")).Split("^"c)(3)
+                Using r As New ChatClient(Port, C(113) & UserId(c2) & "|" & c2.Id & "|" & key)
+                    WaitUntil(Function() Unpack(r.Bytes).Length >= Content.Length)
+                    Assert.Equal(Content, Unpack(r.Bytes))
+                End Using
+            End Using
+            WaitUntil(Function() Directory.GetFiles(Path.Combine(server.Dir, "OfflineMessages", "cat@pc2", "File")).Length = 0)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub CancellingAnOfferedOfflineFileDeletesTheStoredCopy()
+        Using server As New ServerProcess()
+            Dim folder As String = Path.Combine(server.Dir, "OfflineMessages", "cat@pc2", "File")
+            Directory.CreateDirectory(folder)
+            File.WriteAllText(Path.Combine(folder, "ann@D@F@D@note@D@old.txt"), "old")
+            Using c2 = ChatClient.Login("cat", "pc2")
+                Dim offer As String = c2.WaitFor("^old.txt^3^")
+                Dim key As String = offer.Substring(offer.IndexOf("^old.txt^")).Split("^"c)(3)
+                c2.SendFrame("", 5, C(124) & key & ";")
+                WaitUntil(Function() Directory.GetFiles(folder).Length = 0)
+            End Using
+        End Using
+    End Sub
+End Class
