@@ -13,7 +13,7 @@ Public Class FileTransferTests
     ''' <summary>
     ''' Joins the data of the FPack chunks (2-byte length, 3-byte position, data) in b.
     ''' </summary>
-    Private Shared Function Unpack(ByVal b() As Byte) As String
+    Public Shared Function Unpack(ByVal b() As Byte) As String
         Dim sb As New System.Text.StringBuilder, i As Integer = 0
         Do While i + 5 <= b.Length
             Dim n As Integer = b(i) * 256 + b(i + 1)
@@ -33,7 +33,8 @@ Public Class FileTransferTests
 
     <Fact>
     Public Sub ALocalFileReachesEveryRecipientWholeAndLeavesTheSendersQueue()
-        Using server As New ServerProcess(), a = ChatClient.Login("ann"), b = ChatClient.Login("bob"), c2 = ChatClient.Login("cat")
+        Dim logs As String = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), "logs" & Guid.NewGuid().ToString("N"))).FullName
+        Using server As New ServerProcess("ChatLog=True", "ChatLogPath=" & logs), a = ChatClient.Login("ann"), b = ChatClient.Login("bob"), c2 = ChatClient.Login("cat")
             Dim offer As String = C(21) & "x^notes.txt^" & Content.Length & "^k1;"
             a.SendFrame(UserId(b) & "," & UserId(c2) & "|" & a.Id & "|k1", 14, offer)
             b.WaitFor(offer)
@@ -50,6 +51,11 @@ Public Class FileTransferTests
                 Using late As New ChatClient(Port, C(37) & UserId(a) & "|k1;")
                     late.WaitFor("Transfer failed!")
                 End Using
+                Dim logged As String = """ann"",""bob"",""[File: notes.txt - 5000KB]"""
+                For Each user In {"ann@pc1", "bob@pc1"}
+                    Dim f As String = Path.Combine(logs, Now.ToString("yyyyMMdd"), user & ".csv")
+                    WaitUntil(Function() File.Exists(f) AndAlso File.ReadAllText(f).Contains(logged))
+                Next
             End Using
         End Using
     End Sub

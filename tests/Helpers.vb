@@ -144,6 +144,16 @@ Public Class ServerProcess
                                           End Sub
         _p.BeginOutputReadLine()
         WaitOutput("Listen IP", 15000)
+        Dim until As Date = Now.AddSeconds(5)
+        Do
+            Try
+                Using probe As New TcpClient("127.0.0.1", OM.OMLinkServer.Constants.LINK_SERVER_PORT)
+                End Using
+                Exit Do
+            Catch ex As SocketException When Now < until
+                Thread.Sleep(50)
+            End Try
+        Loop
     End Sub
 
     Public ReadOnly Property Output As String
