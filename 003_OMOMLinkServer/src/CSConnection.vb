@@ -187,7 +187,7 @@ Public Class CSConnection
             Exit Sub
         End If
         Dim data As String = Func.BytesToString(gPack.UnPack(bdata))
-        Dim msgId As Short = Left(data, 1)
+        Dim msgId As Short = Convert.ToInt32(Convert.ToChar(Left(data, 1)))
         data = data.Substring(1)
         Select Case msgId
             Case 18
@@ -729,7 +729,7 @@ Public Class CSConnection
     Public Shared Function File_AcceptResponse(ByVal SenderKey As String, ByVal filekey As String) As Boolean
         Dim fileObject As FileRouterLS = Nothing
         Try
-            Dim u As LSUser
+            Dim u As Object
             If InStr(SenderKey, "_") > 0 Then
                 u = LSUserCollection.GetRemoteUser(SenderKey)
             Else
