@@ -9,14 +9,6 @@ Public Class ChatServerLinkTests
 
     Private ReadOnly _processes As New List(Of Process)
 
-    Private Shared Function FreePort() As Integer
-        Dim l As New TcpListener(IPAddress.Loopback, 0)
-        l.Start()
-        Dim port As Integer = CType(l.LocalEndpoint, IPEndPoint).Port
-        l.Stop()
-        Return port
-    End Function
-
     Private Function Run(ByVal file As String, ByVal args As String, ByVal ready As Integer) As Process
         Dim p As Process = Process.Start(New ProcessStartInfo(file, args) With {.UseShellExecute = False, .RedirectStandardOutput = True})
         _processes.Add(p)
@@ -33,7 +25,7 @@ Public Class ChatServerLinkTests
     End Function
 
     Private Function StandIn() As Integer
-        Dim port As Integer = FreePort()
+        Dim port As Integer = ChatClient.FreePort()
         Run("mono", "'" & Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "ChatServerStub.exe") & "' " & port, port)
         Return port
     End Function
@@ -54,7 +46,7 @@ Public Class ChatServerLinkTests
 
     <Fact>
     Public Sub AnUnreachableChatServerIsRetriedAfterAMinute()
-        Using server As New ServerProcess(LinkSettings("127.0.0.1:" & FreePort())), a = ChatClient.Login("ann")
+        Using server As New ServerProcess(LinkSettings("127.0.0.1:" & ChatClient.FreePort())), a = ChatClient.Login("ann")
             server.WaitOutput("Chat Server Status:Err: Unable to Connect")
             Thread.Sleep(50000)
             Assert.Single(Text.RegularExpressions.Regex.Matches(server.Output, "Status:Connecting"))
@@ -68,7 +60,7 @@ Public Class ChatServerLinkTests
 
     <Fact>
     Public Sub TheLinkGoesThroughTheProxyWithItsUserAndPassword()
-        Dim proxyPort As Integer = FreePort()
+        Dim proxyPort As Integer = ChatClient.FreePort()
         Dim conf As String = Path.GetTempFileName()
         File.WriteAllText(conf, "Port " & proxyPort & vbLf & "Listen 127.0.0.1" & vbLf & "BasicAuth puser ppass" & vbLf & "Allow 127.0.0.1" & vbLf)
         Run("tinyproxy", "-d -c " & conf, proxyPort)

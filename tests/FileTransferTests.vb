@@ -75,13 +75,13 @@ Public Class FileTransferTests
     <Fact>
     Public Sub AnOfflineFileIsStoredThenOfferedAndDeliveredWholeAtTheNextLogin()
         Using server As New ServerProcess(), a = ChatClient.Login("ann")
-            ' The offline-file request is split at ^: field 1 is the stored name, 2 the length, 3 the key.
+            ' The request's fields: 1 the stored name, 2 the length, 3 the key.
             a.SendFrame("cat@pc2|x", 18, "x^F@D@note@D@report.txt^" & Content.Length & "^o1")
             a.WaitFor(C(38) & "o1;")
+            Dim stored As String = Path.Combine(server.Dir, "OfflineMessages", "cat@pc2", "File", "ann@D@F@D@note@D@report.txt")
             Using sender As New ChatClient(Port, C(37) & UserId(a) & "|o1;")
                 sender.WaitFor(C(114) & ";")
                 sender.SendText(Content)
-                Dim stored As String = Path.Combine(server.Dir, "OfflineMessages", "cat@pc2", "File", "ann@D@F@D@note@D@report.txt")
                 WaitUntil(Function() File.Exists(stored) AndAlso New FileInfo(stored).Length = Content.Length)
             End Using
             Using c2 = ChatClient.Login("cat", "pc2")
@@ -93,7 +93,7 @@ Public Class FileTransferTests
                     Assert.Equal(Content, Unpack(r.Bytes))
                 End Using
             End Using
-            WaitUntil(Function() Directory.GetFiles(Path.Combine(server.Dir, "OfflineMessages", "cat@pc2", "File")).Length = 0)
+            WaitUntil(Function() Not File.Exists(stored))
         End Using
     End Sub
 
@@ -102,12 +102,13 @@ Public Class FileTransferTests
         Using server As New ServerProcess()
             Dim folder As String = Path.Combine(server.Dir, "OfflineMessages", "cat@pc2", "File")
             Directory.CreateDirectory(folder)
-            File.WriteAllText(Path.Combine(folder, "ann@D@F@D@note@D@old.txt"), "old")
+            Dim stored As String = Path.Combine(folder, "ann@D@F@D@note@D@old.txt")
+            File.WriteAllText(stored, "old")
             Using c2 = ChatClient.Login("cat", "pc2")
                 Dim offer As String = c2.WaitFor("^old.txt^3^")
                 Dim key As String = offer.Substring(offer.IndexOf("^old.txt^")).Split("^"c)(3)
                 c2.SendFrame("", 5, C(124) & key & ";")
-                WaitUntil(Function() Directory.GetFiles(folder).Length = 0)
+                WaitUntil(Function() Not File.Exists(stored))
             End Using
         End Using
     End Sub

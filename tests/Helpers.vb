@@ -20,6 +20,14 @@ Public Class ChatClient
 
     Public Property Closed As Boolean
 
+    Public Shared Function FreePort() As Integer
+        Dim l As New TcpListener(IPAddress.Loopback, 0)
+        l.Start()
+        Dim port As Integer = CType(l.LocalEndpoint, IPEndPoint).Port
+        l.Stop()
+        Return port
+    End Function
+
     Private Sub Read()
         Dim b(65535) As Byte
         Try

@@ -4,17 +4,9 @@ Public Class SocketsTests
     Implements IDisposable
 
     Private ReadOnly _listener As New WinListener
-    Private ReadOnly _port As Integer = FreePort()
+    Private ReadOnly _port As Integer = ChatClient.FreePort()
     Private ReadOnly _anonymous As New List(Of String)
     Private _connection As OMConnection
-
-    Private Shared Function FreePort() As Integer
-        Dim l As New TcpListener(IPAddress.Loopback, 0)
-        l.Start()
-        Dim port As Integer = CType(l.LocalEndpoint, IPEndPoint).Port
-        l.Stop()
-        Return port
-    End Function
 
     Private Sub Anonymous(ByVal s As OMConnection, ByVal b() As Byte)
         SyncLock _anonymous
