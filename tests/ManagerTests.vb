@@ -45,10 +45,14 @@ Public Class ManagerTests
     End Sub
 
     <Fact>
-    Public Sub TheMainWindowOpensFromTheProgramsStart()
+    Public Sub TheMainWindowOpensFromTheProgramsStartAsASingleInstance()
         Dim psi As New ProcessStartInfo("mono", "'" & Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "LinkServerManager.exe") & "'") With {.WorkingDirectory = _dir, .UseShellExecute = False}
         Using p As Process = Process.Start(psi)
             Assert.False(p.WaitForExit(4000), "the manager ended at once")
+            Using second As Process = Process.Start(psi)
+                Assert.True(second.WaitForExit(15000), "a second instance stayed")
+            End Using
+            Assert.False(p.HasExited)
             p.Kill()
         End Using
     End Sub

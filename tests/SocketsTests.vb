@@ -49,7 +49,7 @@ Public Class SocketsTests
             conn.Authenticated = True
             Dim sent As New List(Of Byte)
             For i As Integer = 1 To 200
-                Dim chunk() As Byte = Enumerable.Range(0, 300).Select(Function(x) CByte((x + i) Mod 256)).ToArray()
+                Dim chunk() As Byte = Enumerable.Range(i, 300).Select(Function(x) CByte(x Mod 256)).ToArray()
                 sent.AddRange(chunk)
                 c.SendBytes(chunk)
             Next
