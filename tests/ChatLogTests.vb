@@ -13,17 +13,9 @@ Public Class ChatLogTests
         _today = Path.Combine(_logs, Now.ToString("yyyyMMdd"))
     End Sub
 
-    Private Shared Sub WaitUntil(ByVal condition As Func(Of Boolean))
-        Dim until As Date = Now.AddSeconds(5)
-        Do Until condition() OrElse Now > until
-            Thread.Sleep(20)
-        Loop
-        Assert.True(condition())
-    End Sub
-
     Private Function Log(ByVal user As String) As String
         Dim f As String = Path.Combine(_today, user & ".csv")
-        WaitUntil(Function() File.Exists(f))
+        Assert.True(Wait.Until(Function() File.Exists(f)))
         Return File.ReadAllText(f)
     End Function
 
@@ -41,12 +33,12 @@ Public Class ChatLogTests
             a.WaitFor(C(118) & "ann@pc1^admin.csv^" & size & "^v1^T;")
             Using viewer As New ChatClient(OM.OMLinkServer.Constants.LINK_SERVER_PORT, C(119) & "ann@pc1|T")
                 Dim expected As String = """" & Now.ToString("MMM dd,yy") & ""","" "","" "","" """ & vbCrLf & Log("ann@pc1")
-                WaitUntil(Function() FileTransferTests.Unpack(viewer.Bytes).Length >= expected.Length)
+                Assert.True(Wait.Until(Function() FileTransferTests.Unpack(viewer.Bytes).Length >= expected.Length))
                 Assert.Equal(expected, FileTransferTests.Unpack(viewer.Bytes))
             End Using
 
             a.SendFrame("", 5, C(120) & a.Id.Split("_"c)(1) & "|A;")
-            WaitUntil(Function() Not File.Exists(Path.Combine(_today, "ann@pc1.csv")))
+            Assert.True(Wait.Until(Function() Not File.Exists(Path.Combine(_today, "ann@pc1.csv"))))
             Assert.True(File.Exists(Path.Combine(_today, "bob@pc1.csv")))
             a.SendFrame("", 15, "ann@pc1^T^v2;")
             a.WaitFor(C(25) & ";")

@@ -12,16 +12,8 @@ Public Class ChatServerLinkTests
     Private Function Run(ByVal file As String, ByVal args As String, ByVal ready As Integer) As Process
         Dim p As Process = Process.Start(New ProcessStartInfo(file, args) With {.UseShellExecute = False, .RedirectStandardOutput = True})
         _processes.Add(p)
-        Dim until As Date = Now.AddSeconds(10)
-        Do
-            Try
-                Using probe As New TcpClient("127.0.0.1", ready)
-                End Using
-                Return p
-            Catch ex As SocketException When Now < until
-                Thread.Sleep(100)
-            End Try
-        Loop
+        Wait.ForPort(ready, 10)
+        Return p
     End Function
 
     Private Function StandIn() As Integer
@@ -50,10 +42,7 @@ Public Class ChatServerLinkTests
             server.WaitOutput("Chat Server Status:Err: Unable to Connect")
             Thread.Sleep(50000)
             Assert.Single(Text.RegularExpressions.Regex.Matches(server.Output, "Status:Connecting"))
-            Dim until As Date = Now.AddSeconds(20)
-            Do While Text.RegularExpressions.Regex.Matches(server.Output, "Status:Connecting").Count < 2 AndAlso Now < until
-                Thread.Sleep(200)
-            Loop
+            Wait.Until(Function() Text.RegularExpressions.Regex.Matches(server.Output, "Status:Connecting").Count >= 2, 20000)
             Assert.Equal(2, Text.RegularExpressions.Regex.Matches(server.Output, "Status:Err: Unable to Connect").Count)
         End Using
     End Sub

@@ -23,14 +23,6 @@ Public Class FileTransferTests
         Return sb.ToString()
     End Function
 
-    Private Shared Sub WaitUntil(ByVal condition As Func(Of Boolean), Optional ByVal ms As Integer = 5000)
-        Dim until As Date = Now.AddMilliseconds(ms)
-        Do Until condition() OrElse Now > until
-            Thread.Sleep(20)
-        Loop
-        Assert.True(condition())
-    End Sub
-
     <Fact>
     Public Sub ALocalFileReachesEveryRecipientWholeAndLeavesTheSendersQueue()
         Dim logs As String = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), "logs" & Guid.NewGuid().ToString("N"))).FullName
@@ -44,7 +36,7 @@ Public Class FileTransferTests
                 Using sender As New ChatClient(Port, C(37) & UserId(a) & "|k1;")
                     sender.WaitFor(C(114) & ";")
                     sender.SendText(Content)
-                    WaitUntil(Function() rb.Text.Length >= Content.Length AndAlso rc.Text.Length >= Content.Length)
+                    Assert.True(Wait.Until(Function() rb.Text.Length >= Content.Length AndAlso rc.Text.Length >= Content.Length))
                     Assert.Equal(Content, rb.Text)
                     Assert.Equal(Content, rc.Text)
                 End Using
@@ -54,7 +46,7 @@ Public Class FileTransferTests
                 Dim logged As String = """ann"",""bob"",""[File: notes.txt - 5000KB]"""
                 For Each user In {"ann@pc1", "bob@pc1"}
                     Dim f As String = Path.Combine(logs, Now.ToString("yyyyMMdd"), user & ".csv")
-                    WaitUntil(Function() File.Exists(f) AndAlso File.ReadAllText(f).Contains(logged))
+                    Assert.True(Wait.Until(Function() File.Exists(f) AndAlso File.ReadAllText(f).Contains(logged)))
                 Next
             End Using
         End Using
@@ -82,18 +74,18 @@ Public Class FileTransferTests
             Using sender As New ChatClient(Port, C(37) & UserId(a) & "|o1;")
                 sender.WaitFor(C(114) & ";")
                 sender.SendText(Content)
-                WaitUntil(Function() File.Exists(stored) AndAlso New FileInfo(stored).Length = Content.Length)
+                Assert.True(Wait.Until(Function() File.Exists(stored) AndAlso New FileInfo(stored).Length = Content.Length))
             End Using
             Using c2 = ChatClient.Login("cat", "pc2")
                 Dim offer As String = c2.WaitFor("^report.txt^" & Content.Length & "^")
                 Assert.Contains(C(36) & "1_ann^report.txt^", offer)
                 Dim key As String = offer.Substring(offer.IndexOf("^report.txt^")).Split("^"c)(3)
                 Using r As New ChatClient(Port, C(113) & UserId(c2) & "|" & c2.Id & "|" & key)
-                    WaitUntil(Function() Unpack(r.Bytes).Length >= Content.Length)
+                    Assert.True(Wait.Until(Function() Unpack(r.Bytes).Length >= Content.Length))
                     Assert.Equal(Content, Unpack(r.Bytes))
                 End Using
             End Using
-            WaitUntil(Function() Not File.Exists(stored))
+            Assert.True(Wait.Until(Function() Not File.Exists(stored)))
         End Using
     End Sub
 
@@ -108,7 +100,7 @@ Public Class FileTransferTests
                 Dim offer As String = c2.WaitFor("^old.txt^3^")
                 Dim key As String = offer.Substring(offer.IndexOf("^old.txt^")).Split("^"c)(3)
                 c2.SendFrame("", 5, C(124) & key & ";")
-                WaitUntil(Function() Not File.Exists(stored))
+                Assert.True(Wait.Until(Function() Not File.Exists(stored)))
             End Using
         End Using
     End Sub

@@ -1,6 +1,38 @@
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
 ''' <summary>
+''' Polling for what another thread or process does.
+''' </summary>
+Public Module Wait
+    ''' <summary>
+    ''' Polls condition until it holds or ms have passed, and returns it.
+    ''' </summary>
+    Public Function Until(ByVal condition As Func(Of Boolean), Optional ByVal ms As Integer = 5000) As Boolean
+        Dim deadline As Date = Now.AddMilliseconds(ms)
+        Do Until condition() OrElse Now > deadline
+            Thread.Sleep(20)
+        Loop
+        Return condition()
+    End Function
+
+    ''' <summary>
+    ''' Waits until something listens on 127.0.0.1 at port.
+    ''' </summary>
+    Public Sub ForPort(ByVal port As Integer, ByVal seconds As Integer)
+        Dim deadline As Date = Now.AddSeconds(seconds)
+        Do
+            Try
+                Using probe As New TcpClient("127.0.0.1", port)
+                End Using
+                Exit Do
+            Catch ex As SocketException When Now < deadline
+                Thread.Sleep(50)
+            End Try
+        Loop
+    End Sub
+End Module
+
+''' <summary>
 ''' A test's client: connects to 127.0.0.1, sends text or frames, and keeps all it receives.
 ''' </summary>
 Public Class ChatClient
@@ -87,20 +119,13 @@ Public Class ChatClient
     ''' Waits until what was received contains s, and returns all of it.
     ''' </summary>
     Public Function WaitFor(ByVal s As String, Optional ByVal ms As Integer = 5000) As String
-        Dim until As Date = Now.AddMilliseconds(ms)
-        Do Until Text.Contains(s) OrElse Now > until
-            Thread.Sleep(20)
-        Loop
+        Wait.Until(Function() Text.Contains(s), ms)
         Assert.Contains(s, Text)
         Return Text
     End Function
 
     Public Function WaitClosed(Optional ByVal ms As Integer = 5000) As Boolean
-        Dim until As Date = Now.AddMilliseconds(ms)
-        Do Until Closed OrElse Now > until
-            Thread.Sleep(20)
-        Loop
-        Return Closed
+        Return Wait.Until(Function() Closed, ms)
     End Function
 
     ''' <summary>
@@ -152,16 +177,7 @@ Public Class ServerProcess
                                           End Sub
         _p.BeginOutputReadLine()
         WaitOutput("Listen IP", 15000)
-        Dim until As Date = Now.AddSeconds(5)
-        Do
-            Try
-                Using probe As New TcpClient("127.0.0.1", OM.OMLinkServer.Constants.LINK_SERVER_PORT)
-                End Using
-                Exit Do
-            Catch ex As SocketException When Now < until
-                Thread.Sleep(50)
-            End Try
-        Loop
+        Wait.ForPort(OM.OMLinkServer.Constants.LINK_SERVER_PORT, 5)
     End Sub
 
     Public ReadOnly Property Output As String
@@ -173,10 +189,7 @@ Public Class ServerProcess
     End Property
 
     Public Function WaitOutput(ByVal s As String, Optional ByVal ms As Integer = 5000) As String
-        Dim until As Date = Now.AddMilliseconds(ms)
-        Do Until Output.Contains(s) OrElse Now > until
-            Thread.Sleep(50)
-        Loop
+        Wait.Until(Function() Output.Contains(s), ms)
         Assert.Contains(s, Output)
         Return Output
     End Function

@@ -21,10 +21,7 @@ Public Class SocketsTests
 
     Private Function FirstData(ByVal c As ChatClient, ByVal s As String) As OMConnection
         c.SendText(s)
-        Dim until As Date = Now.AddSeconds(5)
-        Do While _connection Is Nothing AndAlso Now < until
-            Thread.Sleep(20)
-        Loop
+        Wait.Until(Function() _connection IsNot Nothing)
         Return _connection
     End Function
 
@@ -53,10 +50,7 @@ Public Class SocketsTests
                 sent.AddRange(chunk)
                 c.SendBytes(chunk)
             Next
-            Dim until As Date = Now.AddSeconds(5)
-            Do While got.Count < sent.Count AndAlso Now < until
-                Thread.Sleep(20)
-            Loop
+            Wait.Until(Function() got.Count >= sent.Count)
             Assert.Equal(sent, got)
         End Using
     End Sub

@@ -41,7 +41,7 @@ Public Class Main
         If name = "" Then Exit Sub
         ' The registration is stored only through its check.
         If name = "CompanyName" Or name = "OMRegID" Then
-            lblStatus.Text = "Enter the company name and registration ID under Registration."
+            lblStatus.Text = "Enter the company name and registration ID below and press Register."
             Exit Sub
         End If
         SetSetting(name, txtValue.Text)
