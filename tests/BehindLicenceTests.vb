@@ -98,10 +98,6 @@ Public Class BehindLicenceTests
         Assert.Equal(_cs.CSPack(8, "K5|1_1|fk", offer), _csConnection.Sent.Last())
         Assert.NotNull(_local.GetFileRouter("fk"))
         CSConnection.File_AcceptResponse("1", "fk")
-        Dim until As Date = Now.AddSeconds(5)
-        Do While _local.GetFileRouter("fk") IsNot Nothing AndAlso Now < until
-            Thread.Sleep(20)
-        Loop
-        Assert.Null(_local.GetFileRouter("fk"))
+        Assert.True(Wait.Until(Function() _local.GetFileRouter("fk") Is Nothing))
     End Sub
 End Class

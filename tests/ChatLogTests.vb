@@ -15,7 +15,7 @@ Public Class ChatLogTests
 
     Private Function Log(ByVal user As String) As String
         Dim f As String = Path.Combine(_today, user & ".csv")
-        Assert.True(Wait.Until(Function() File.Exists(f)))
+        Assert.True(Wait.Until(Function() File.Exists(f) AndAlso New FileInfo(f).Length > 0))
         Return File.ReadAllText(f)
     End Function
 

@@ -42,8 +42,8 @@ Public Class ChatServerLinkTests
             server.WaitOutput("Chat Server Status:Err: Unable to Connect")
             Thread.Sleep(50000)
             Assert.Single(Text.RegularExpressions.Regex.Matches(server.Output, "Status:Connecting"))
-            Wait.Until(Function() Text.RegularExpressions.Regex.Matches(server.Output, "Status:Connecting").Count >= 2, 20000)
-            Assert.Equal(2, Text.RegularExpressions.Regex.Matches(server.Output, "Status:Err: Unable to Connect").Count)
+            Assert.True(Wait.Until(Function() Text.RegularExpressions.Regex.Matches(server.Output, "Status:Err: Unable to Connect").Count = 2, 20000))
+            Assert.Equal(2, Text.RegularExpressions.Regex.Matches(server.Output, "Status:Connecting").Count)
         End Using
     End Sub
 

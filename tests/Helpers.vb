@@ -169,6 +169,7 @@ Public Class ServerProcess
         Dim psi As New ProcessStartInfo("script", "-qfec ""mono '" & Exe & "'"" /dev/null") With {
             .WorkingDirectory = Dir, .UseShellExecute = False, .RedirectStandardInput = True, .RedirectStandardOutput = True}
         psi.EnvironmentVariables("MONO_IOMAP") = "all"
+        psi.EnvironmentVariables("TERM") = "xterm" ' Mono gives Ctrl+C to CancelKeyPress only on a terminal it knows
         _p = Process.Start(psi)
         AddHandler _p.OutputDataReceived, Sub(s, e)
                                               SyncLock _out

@@ -87,7 +87,7 @@ Public Class ServerTests
             b.Clear()
             b.SendFrame("", 5, C(121) & ";")
             b.SendFrame("", 5, C(4) & ";")
-            Assert.Equal(C(5) & "pc1^127.0.0.1^ann^Annie^Sales^Busy^T99^f7^f8^f9^f10^f11^" & a.Id & vbLf & ";", b.WaitFor(C(5)))
+            Assert.Equal(C(5) & "pc1^127.0.0.1^ann^Annie^Sales^Busy^T99^f7^f8^f9^f10^f11^" & a.Id & vbLf & ";", b.WaitFor(vbLf & ";"))
         End Using
     End Sub
 
@@ -106,12 +106,12 @@ Public Class ServerTests
             a.SendFrame("bob@pc1", 17, C(1) & "now^f1^f2^f3^ann;")
             b.WaitFor("now^f1^f2^f3^ann;")
             a.SendFrame("cat@pc2", 17, C(1) & "later^f1^f2^f3^ann;")
-            Thread.Sleep(500)
-            Assert.Single(Directory.GetFiles(Path.Combine(server.Dir, "OfflineMessages", "cat@pc2")))
+            Dim stored As String = Path.Combine(server.Dir, "OfflineMessages", "cat@pc2")
+            Assert.True(Wait.Until(Function() Directory.Exists(stored) AndAlso Directory.GetFiles(stored).Length = 1))
             Using c2 = ChatClient.Login("cat", "pc2")
                 c2.WaitFor("later^f1^f2^f3^ann;")
             End Using
-            Assert.False(Directory.Exists(Path.Combine(server.Dir, "OfflineMessages", "cat@pc2")))
+            Assert.True(Wait.Until(Function() Not Directory.Exists(stored)))
         End Using
     End Sub
 End Class
