@@ -178,7 +178,7 @@ Public Class ServerProcess
                                           End Sub
         _p.BeginOutputReadLine()
         WaitOutput("Listen IP", 15000)
-        Wait.ForPort(OM.OMLinkServer.Constants.LINK_SERVER_PORT, 5)
+        Wait.ForPort(OM.OMLinkServer.Constants.LINK_SERVER_PORT, 15)
     End Sub
 
     Public ReadOnly Property Output As String
