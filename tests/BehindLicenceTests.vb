@@ -28,7 +28,7 @@ Public Class BehindLicenceTests
             End SyncLock
         End Sub
         Public Overrides Sub Send(ByVal s As String)
-            Send(ChatClient.Latin.GetBytes(s))
+            Send(OM.OMCommon.Func.StringToBytes(s))
         End Sub
         Public Overrides Sub Send(ByVal m As OM.OMCommon.Message)
             Send(m.Buffer)
@@ -36,7 +36,7 @@ Public Class BehindLicenceTests
         Public ReadOnly Property Text As String
             Get
                 SyncLock Sent
-                    Return String.Concat(Sent.Select(Function(b) ChatClient.Latin.GetString(b)))
+                    Return String.Concat(Sent.Select(Function(b) OM.OMCommon.Func.BytesToString(b)))
                 End SyncLock
             End Get
         End Property
@@ -70,10 +70,10 @@ Public Class BehindLicenceTests
 
     <Fact>
     Public Sub MessagesPassBothWaysInChatServerFrames()
-        _cs.SendtoMultiUsers("1", ChatClient.Latin.GetBytes(C(1) & "from rob;"))
+        _cs.SendtoMultiUsers("1", OM.OMCommon.Func.StringToBytes(C(1) & "from rob;"))
         Assert.Contains(C(1) & "from rob;", _localConnection.Text)
         _cs.Remote_User_Login(RemoteRob & ";")
-        Dim data() As Byte = ChatClient.Latin.GetBytes(C(1) & "to rob;")
+        Dim data() As Byte = OM.OMCommon.Func.StringToBytes(C(1) & "to rob;")
         LSActions.ProcessData(_local, 2, "K5", data)
         LSActions.ProcessData(_local, 1, "", data)
         Assert.Equal(New Byte() {0, 2, AscW("K"c), AscW("5"c), 0, CByte(data.Length + 1), 2}.Concat(data), _csConnection.Sent(0))
@@ -87,13 +87,13 @@ Public Class BehindLicenceTests
         _cs.Refresh_Remote_User("2_5")
         Dim frame() As Byte = _csConnection.Sent.Single()
         Assert.Equal(7, CInt(frame(5)))
-        Assert.Equal(C(49) & _local.Details & vbLf & ";", ChatClient.Latin.GetString(OM.OMCommon.Func.Decompress(frame.Skip(6).ToArray())))
+        Assert.Equal(C(49) & _local.Details & vbLf & ";", OM.OMCommon.Func.BytesToString(OM.OMCommon.Func.Decompress(frame.Skip(6).ToArray())))
     End Sub
 
     <Fact>
     Public Sub AFileForARemoteUserIsOfferedThroughTheChatServerAndDroppedWhenItsConnectionFails()
         LSConfigure.Server = "127.0.0.1:1"
-        Dim offer() As Byte = ChatClient.Latin.GetBytes(C(21) & "x^notes.txt^10^fk;")
+        Dim offer() As Byte = OM.OMCommon.Func.StringToBytes(C(21) & "x^notes.txt^10^fk;")
         LSActions.ProcessData(_local, 8, "K5|1_1|fk", offer)
         Assert.Equal(_cs.CSPack(8, "K5|1_1|fk", offer), _csConnection.Sent.Last())
         Assert.NotNull(_local.GetFileRouter("fk"))

@@ -3,7 +3,7 @@ Imports OM.OMCommon
 Public Class CommonTests
     <Fact>
     Public Sub APacketUnpacksOnlyWithItsOwnKeyAndUntouched()
-        Dim data() As Byte = ChatClient.Latin.GetBytes(ChrW(18) & "KEY^127.0.0.1:14101")
+        Dim data() As Byte = OM.OMCommon.Func.StringToBytes(ChrW(18) & "KEY^127.0.0.1:14101")
         Dim packed() As Byte = New Packet("id", "key").Pack(data)
         Assert.Equal(data, New Packet("id", "key").UnPack(packed))
         Assert.NotEqual(data, New Packet("id", "other").UnPack(packed))

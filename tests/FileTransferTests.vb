@@ -17,7 +17,7 @@ Public Class FileTransferTests
         Dim sb As New System.Text.StringBuilder, i As Integer = 0
         Do While i + 5 <= b.Length
             Dim n As Integer = b(i) * 256 + b(i + 1)
-            sb.Append(ChatClient.Latin.GetString(b, i + 5, n))
+            sb.Append(OM.OMCommon.Func.BytesToString(b, i + 5, n))
             i += 5 + n
         Loop
         Return sb.ToString()

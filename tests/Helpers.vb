@@ -16,6 +16,15 @@ Public Module Wait
     End Function
 
     ''' <summary>
+    ''' Waits until text() contains s, asserts that it does, and returns all of it.
+    ''' </summary>
+    Public Function ForText(ByVal text As Func(Of String), ByVal s As String, ByVal ms As Integer) As String
+        Until(Function() text().Contains(s), ms)
+        Assert.Contains(s, text())
+        Return text()
+    End Function
+
+    ''' <summary>
     ''' Waits until something listens on 127.0.0.1 at port.
     ''' </summary>
     Public Sub ForPort(ByVal port As Integer, ByVal seconds As Integer)
@@ -38,7 +47,6 @@ End Module
 Public Class ChatClient
     Implements IDisposable
 
-    Public Shared ReadOnly Latin As System.Text.Encoding = System.Text.Encoding.GetEncoding("ISO-8859-1")
     Private ReadOnly _tcp As New TcpClient
     Private ReadOnly _got As New List(Of Byte)
     Public Id As String
@@ -85,7 +93,7 @@ Public Class ChatClient
 
     Public ReadOnly Property Text As String
         Get
-            Return Latin.GetString(Bytes)
+            Return OM.OMCommon.Func.BytesToString(Bytes)
         End Get
     End Property
 
@@ -100,18 +108,17 @@ Public Class ChatClient
     End Sub
 
     Public Sub SendText(ByVal s As String)
-        SendBytes(Latin.GetBytes(s))
+        SendBytes(OM.OMCommon.Func.StringToBytes(s))
     End Sub
 
     ''' <summary>
     ''' A frame after login: destination length, destination, frame length, flag, data.
     ''' </summary>
     Public Sub SendFrame(ByVal dest As String, ByVal flag As Integer, ByVal data As String)
-        Dim d() As Byte = Latin.GetBytes(dest), m() As Byte = Latin.GetBytes(data)
+        Dim d() As Byte = OM.OMCommon.Func.StringToBytes(dest)
         Dim f As New List(Of Byte) From {CByte(d.Length >> 8), CByte(d.Length And 255)}
         f.AddRange(d)
-        f.AddRange({CByte((m.Length + 1) >> 8), CByte((m.Length + 1) And 255), CByte(flag)})
-        f.AddRange(m)
+        f.AddRange(OM.OMCommon.Func.SUPack(flag, data))
         SendBytes(f.ToArray())
     End Sub
 
@@ -119,9 +126,7 @@ Public Class ChatClient
     ''' Waits until what was received contains s, and returns all of it.
     ''' </summary>
     Public Function WaitFor(ByVal s As String, Optional ByVal ms As Integer = 5000) As String
-        Wait.Until(Function() Text.Contains(s), ms)
-        Assert.Contains(s, Text)
-        Return Text
+        Return Wait.ForText(Function() Text, s, ms)
     End Function
 
     Public Function WaitClosed(Optional ByVal ms As Integer = 5000) As Boolean
@@ -190,9 +195,7 @@ Public Class ServerProcess
     End Property
 
     Public Function WaitOutput(ByVal s As String, Optional ByVal ms As Integer = 5000) As String
-        Wait.Until(Function() Output.Contains(s), ms)
-        Assert.Contains(s, Output)
-        Return Output
+        Return Wait.ForText(Function() Output, s, ms)
     End Function
 
     ''' <summary>

@@ -11,7 +11,7 @@ Public Class SocketsTests
     Private Sub Anonymous(ByVal s As OMConnection, ByVal b() As Byte)
         SyncLock _anonymous
             _connection = s
-            _anonymous.Add(ChatClient.Latin.GetString(b))
+            _anonymous.Add(OM.OMCommon.Func.BytesToString(b))
         End SyncLock
     End Sub
 
@@ -62,7 +62,7 @@ Public Class SocketsTests
             Dim conn = FirstData(c, "x")
             Dim longOne As New String("L"c, 300000)
             conn.Send("first;")
-            conn.Send(ChatClient.Latin.GetBytes(longOne))
+            conn.Send(OM.OMCommon.Func.StringToBytes(longOne))
             conn.Send("last;")
             c.WaitFor("last;")
             Assert.Equal("first;" & longOne & "last;", c.Text)
