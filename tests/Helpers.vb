@@ -171,7 +171,7 @@ Public Class ServerProcess
             LinkServerManager.ConfigOpt.SetOption(s.Split("="c)(0), s.Substring(s.IndexOf("="c) + 1))
         Next
         LinkServerManager.ConfigOpt.Store()
-        Dim psi As New ProcessStartInfo("script", "-qfec ""mono '" & Exe & "'"" /dev/null") With {
+        Dim psi As New ProcessStartInfo("script", "-qfec ""exec mono '" & Exe & "'"" /dev/null") With {
             .WorkingDirectory = Dir, .UseShellExecute = False, .RedirectStandardInput = True, .RedirectStandardOutput = True}
         psi.EnvironmentVariables("MONO_IOMAP") = "all"
         psi.EnvironmentVariables("TERM") = "xterm" ' Mono gives Ctrl+C to CancelKeyPress only on a terminal it knows
