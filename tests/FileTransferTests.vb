@@ -90,6 +90,33 @@ Public Class FileTransferTests
     End Sub
 
     <Fact>
+    Public Sub AUserWhoDropsWhileOfferedAFileKeepsHisStoredMessageForTheNextLogin()
+        Using server As New ServerProcess()
+            Dim folder As String = Path.Combine(server.Dir, "OfflineMessages", "dave@pc4")
+            Directory.CreateDirectory(Path.Combine(folder, "File"))
+            File.WriteAllText(Path.Combine(folder, "File", "ann@D@F@D@note@D@old.txt"), "old")
+            File.WriteAllText(Path.Combine(folder, "m1.txt"), C(1) & "kept^f1^f2^f3^ann;")
+            Dim offered As Date
+            Using d1 = ChatClient.Login("dave", "pc4")
+                d1.WaitFor("^old.txt^3^")
+                offered = Now
+            End Using
+            Using d2 = ChatClient.Login("dave", "pc4")
+                Dim offer As String = d2.WaitFor("^old.txt^3^")
+                Dim key As String = offer.Substring(offer.IndexOf("^old.txt^")).Split("^"c)(3)
+                Using r As New ChatClient(Port, C(113) & UserId(d2) & "|" & d2.Id & "|" & key)
+                    Assert.True(Wait.Until(Function() Unpack(r.Bytes) = "old"))
+                End Using
+                ' The first login's offer ends its 20 s wait with no one to take it.
+                Thread.Sleep(Math.Max(0, CInt((offered.AddSeconds(22) - Now).TotalMilliseconds)))
+            End Using
+            Using d3 = ChatClient.Login("dave", "pc4")
+                d3.WaitFor("kept^f1^f2^f3^ann;")
+            End Using
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub CancellingAnOfferedOfflineFileDeletesTheStoredCopy()
         Using server As New ServerProcess()
             Dim folder As String = Path.Combine(server.Dir, "OfflineMessages", "cat@pc2", "File")

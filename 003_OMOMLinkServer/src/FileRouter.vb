@@ -90,7 +90,8 @@ Namespace Global.OM.OMUser
 
         Private Sub Answer(ByVal accepted As Boolean)
             SyncLock _toUsers
-                If _answered OrElse _closed OrElse TransferStarted Then Exit Sub
+                ' An owner who has left is told nothing.
+                If _answered OrElse _closed OrElse TransferStarted OrElse _owner.HasLeft() Then Exit Sub
                 _answered = True
             End SyncLock
             _waitTimer.Change(Timeout.Infinite, Timeout.Infinite)

@@ -44,6 +44,14 @@ Namespace Global.OM.OMUser
         End Function
 
         ''' <summary>
+        ''' True once the user's own connection has closed. A user with none, such as a remote
+        ''' user, has not left.
+        ''' </summary>
+        Public Function HasLeft() As Boolean
+            Return _userConnection IsNot Nothing AndAlso Not _userConnection.isConnected()
+        End Function
+
+        ''' <summary>
         ''' Gives what was last sent time to leave before Dispose closes the connection: a second,
         ''' or five when extended.
         ''' </summary>
