@@ -56,6 +56,18 @@ Public Class SocketsTests
     End Sub
 
     <Fact>
+    Public Sub AConnectionWhoseHandlerFailsIsClosed()
+        Listen()
+        Using c As New ChatClient(_port)
+            Dim conn = FirstData(c, "login")
+            AddHandler conn.Received, Sub(s, b) Throw New InvalidOperationException()
+            conn.Authenticated = True
+            c.SendText("data")
+            Assert.True(c.WaitClosed())
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub SendKeepsOrderAndSendsALongMessageWhole()
         Listen()
         Using c As New ChatClient(_port)

@@ -46,14 +46,16 @@ Public MustInherit Class OMConnection
 
     ''' <summary>
     ''' maxQueued bounds the messages waiting: a peer that reads no more is not allowed to fill
-    ''' the server's memory, and a message past the bound is refused with an exception.
+    ''' the server's memory, and a message past the bound is refused with an exception. Returns
+    ''' WriteQueueCount as it was just before the add, read under the same lock.
     ''' </summary>
-    Protected Sub WriteQueueAdd(ByVal m As OM.OMCommon.Message, ByVal maxQueued As Integer)
+    Protected Function WriteQueueAdd(ByVal m As OM.OMCommon.Message, ByVal maxQueued As Integer) As Integer
         SyncLock _writeQueue
             If _writeQueue.Count >= maxQueued Then Throw New InvalidOperationException("Write queue full")
+            WriteQueueAdd = WriteQueueCount()
             _writeQueue.Enqueue(m)
         End SyncLock
-    End Sub
+    End Function
 
     Protected Function WriteQueuePull() As OM.OMCommon.Message
         SyncLock _writeQueue

@@ -52,6 +52,8 @@ Public Class WinListener
                 sm &= vbCrLf & ex.StackTrace.ToString()
             End If
             OMCommon.Func.AppendFile("*** Error on StartListen: " & sm)
+            ' The caller learns that nothing listens.
+            Throw
         End Try
     End Sub
 

@@ -76,10 +76,10 @@ Public Class WinSocket
                 ReceiveBegin()
             End If
         Catch ex As Exception
-
+            it = 0
         End Try
-        ' it stays 0 when the peer closed the connection or EndReceive threw. Either way the
-        ' connection is closed and a disconnect is raised.
+        ' it is 0 when the peer closed the connection, or when EndReceive or the handler of the
+        ' data threw. Either way the connection is closed and a disconnect is raised.
         If it = 0 Then
             CloseConnection()
             RaiseEvent_Disconnected(Nothing)
@@ -121,7 +121,11 @@ Public Class WinSocket
                 Thread.Sleep(10)
             Loop
             If _connection Is Nothing = False Then
-                _connection.Shutdown(SocketShutdown.Both)
+                Try
+                    ' A peer that has reset the connection makes Shutdown throw; the close goes on.
+                    _connection.Shutdown(SocketShutdown.Both)
+                Catch
+                End Try
                 _connection.Close()
                 ' Callbacks that are still pending see Nothing here and exit early.
                 _connection = Nothing
@@ -152,10 +156,9 @@ Public Class WinSocket
     Public Overrides Sub Send(ByVal m As OMCommon.Message)
         Try
             If _connection.Connected = True Then
-                ' The count is read before the add, so only a caller that found the queue
-                ' empty starts the send chain. Later messages are sent from SendCallBack.
-                Dim p = WriteQueueCount()
-                WriteQueueAdd(m, 1024)
+                ' The count is read with the add, under one lock, so only a caller that found
+                ' the queue empty starts the send chain. Later messages are sent from SendCallBack.
+                Dim p = WriteQueueAdd(m, 1024)
                 If p = 0 Then
                     'No other messages in the queue, must initiate BeginSend
                     SendFromQueue()
