@@ -24,6 +24,8 @@ Public Class ConfigOpt
             Try
                 DSoptions.ReadXml(ConfigFile)
             Catch
+                ' A damaged file is not replaced by an empty set: the caller gets the error.
+                Throw
             End Try
         End If
         If DSoptions.Tables.Count = 0 Then
