@@ -28,8 +28,11 @@ Public Class ChatLogTests
             Assert.Matches("^""\d\d:\d\d:\d\d""," & line & vbCrLf & "$", Log("ann@pc1"))
             Assert.Contains(line, Log("bob@pc1"))
 
+            Using unasked As New ChatClient(OM.OMLinkServer.Constants.LINK_SERVER_PORT, C(119) & "ann@pc1|T")
+                unasked.WaitFor("Transfer failed!")
+            End Using
             a.SendFrame("", 15, "ann@pc1^T^v1;")
-            Dim size As Long = 22 + New FileInfo(Path.Combine(_today, "ann@pc1.csv")).Length
+            Dim size As Long = 25 + New FileInfo(Path.Combine(_today, "ann@pc1.csv")).Length
             a.WaitFor(C(118) & "ann@pc1^admin.csv^" & size & "^v1^T;")
             Using viewer As New ChatClient(OM.OMLinkServer.Constants.LINK_SERVER_PORT, C(119) & "ann@pc1|T")
                 Dim expected As String = """" & Now.ToString("MMM dd,yy") & ""","" "","" "","" """ & vbCrLf & Log("ann@pc1")

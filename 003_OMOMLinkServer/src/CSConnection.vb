@@ -19,7 +19,8 @@ Public Class CSConnection
     Public Event ChatServer_StatusChange(ByVal s As CS_Status, ByVal details As String)
     Public Overrides Function Connect() As Boolean
         RaiseEvent ChatServer_StatusChange(CS_Status.CONNECTING, "")
-        If Not MyBase.Connect() Then
+        Connect = MyBase.Connect()
+        If Not Connect Then
             RaiseEvent ChatServer_StatusChange(CS_Status.CONNECTION_FAILED, "")
         End If
     End Function
@@ -137,8 +138,8 @@ Public Class CSConnection
                         csm.data = tmpNB
                 End Select
 
-                ' Add to the queue of data
-                ThreadPool.QueueUserWorkItem(AddressOf PData, csm)
+                ' Processed here, so messages keep their order
+                PData(csm)
 
                 If dataPointer = UBound(_received) + 1 Then
                     _received = Nothing
@@ -265,7 +266,7 @@ Public Class CSConnection
                             LSConfigure.CustomEncryptKey = "ENCRYPTION_KEY_PLACEHOLDER"
                             gMyPack = New OMCommon.Packet(LSConfigure.CustomEncryptKey, "PACKET_KEY_PLACEHOLDER")
                         Else
-                            If Not parts(4) = "" Then
+                            If parts.Length > 4 AndAlso Not parts(4) = "" Then
                                 LSConfigure.EncryptType = parts(3)
                                 LSConfigure.CustomEncryptKey = parts(4)
                                 gMyPack = New OMCommon.Packet(LSConfigure.CustomEncryptKey, "PACKET_KEY_PLACEHOLDER")
@@ -714,7 +715,7 @@ Public Class CSConnection
                 Dim arrUsers As String() = dest.Split(",")
                 newFileRouter.RecipientCount = arrUsers.Length
                 For i = LBound(arrUsers) To UBound(arrUsers)
-                    LSUserCollection.GetUser(arrUsers(i)).Send(bData)
+                    LSUserCollection.GetUser(arrUsers(i))?.Send(bData)
                 Next i
             Else
                 SendGroupMsg(bData)
@@ -1031,7 +1032,8 @@ Public Class CSConnection
                         End Using
                     End Using
                 Catch ex As Exception
-
+                    ' The file stays for the next offer.
+                    Exit Sub
                 End Try
                 If System.IO.File.Exists(fPath) Then System.IO.File.Delete(fPath)
             End If
@@ -1091,12 +1093,12 @@ Public Class CSConnection
             uname = Split(tmpA(0), "_")(1) : duid = tmpA(3)
             con = tmpA(1)
             If InStr(uname, "@") > 0 Then
-                If uname.IndexOfAny(IO.Path.GetInvalidFileNameChars()) < 0 Then fileName = uname & ".csv"
+                If uname.IndexOfAny(IO.Path.GetInvalidFileNameChars()) < 0 AndAlso uname.IndexOf("\"c) < 0 Then fileName = uname & ".csv"
                 uhname = uname
             Else
                 Dim u As LSUser = LSUserCollection.GetUser(uname)
                 If Not u Is Nothing Then fileName = u.User_Name & "@" & u.Host_Name & ".csv"
-                uhname = u.User_Name & "@" & u.Host_Name
+                If Not u Is Nothing Then uhname = u.User_Name & "@" & u.Host_Name
             End If
 
             If fileName <> "" Then

@@ -74,7 +74,14 @@ Public Class CSFileUserPool
 
     Shared Sub WaitAndAdd(c As CSFileUser)
         AddHandler c.Received, AddressOf WaitConnection_onReceived
+        AddHandler c.Disconnected, AddressOf WaitConnection_onDisconnected
         _waitCollection.Add(c)
+    End Sub
+
+    Private Shared Sub WaitConnection_onDisconnected(s As User, e As EventArgs)
+        RemoveHandler s.Received, AddressOf WaitConnection_onReceived
+        RemoveHandler s.Disconnected, AddressOf WaitConnection_onDisconnected
+        _waitCollection.Remove(CType(s, CSFileUser))
     End Sub
 
     Private Shared Sub WaitConnection_onReceived(s As User, b() As Byte)
@@ -82,6 +89,7 @@ Public Class CSFileUserPool
         ' data is not taken as a second ready signal.
         If b.Length > 0 AndAlso b(0) = 16 Then
             RemoveHandler s.Received, AddressOf WaitConnection_onReceived
+            RemoveHandler s.Disconnected, AddressOf WaitConnection_onDisconnected
             Add(CType(s, CSFileUser))
             _waitCollection.Remove(CType(s, CSFileUser))
             Return

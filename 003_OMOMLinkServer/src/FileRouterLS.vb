@@ -66,6 +66,7 @@ Public Class FileRouterLS
         ' side is relayed to FromUser.
         Me.FromUser = s
         If _connectionInProgress Then
+            _connectionInProgress = False
             AddToUser(_tempToUser)
         End If
     End Sub

@@ -12,6 +12,8 @@ Imports System.Text
 Public Class LSActions
 
     Private Shared ReadOnly _lock As New Object()
+    ' The log views ("user|period") that logged-in users have asked for; each is served once.
+    Private Shared ReadOnly _viewLogRequests As New SafeList(Of String)
 
 #Region "Private Functions Incoming"
 
@@ -1046,7 +1048,7 @@ Public Class LSActions
         Dim uhname As String = String.Empty
         Dim msg As String
         Dim logLen As Long = 0
-        Dim headerLen As Integer = "'MMM dd,yy','','',''".Length + 2
+        Dim headerLen As Integer = "'MMM dd,yy',' ',' ',' '".Length + 2
 
         ViewLogRequest = False
 
@@ -1164,6 +1166,7 @@ Public Class LSActions
             End If
 
             If logLen > 0 Then
+                _viewLogRequests.Add(strAry(0) & "|" & period)
                 msg = Convert.ToChar(118) & strAry(0) & "^admin.csv^" & logLen & "^" & strAry(2) & "^" & period
                 user.Send(msg)
             Else
@@ -1178,8 +1181,9 @@ Public Class LSActions
     End Function
 
     Private Shared Function IsLogFileName(ByVal name As String) As Boolean
+        ' A backslash is no invalid character under Mono, but MONO_IOMAP takes it as a separator.
         Return Not String.IsNullOrEmpty(name) AndAlso
-            name.IndexOfAny(System.IO.Path.GetInvalidFileNameChars()) < 0 AndAlso
+            name.IndexOfAny(System.IO.Path.GetInvalidFileNameChars()) < 0 AndAlso name.IndexOf("\"c) < 0 AndAlso
             name <> "." AndAlso name <> ".."
     End Function
 
@@ -1232,6 +1236,7 @@ Public Class LSActions
                     For Each subdir As DirectoryInfo In dirNames
 
                         dirName = subdir.Name
+                        If Not IsDate(Left(dirName, 4) & "/" & Mid(dirName, 5, 2) & "/" & Right(dirName, 2)) Then Continue For
                         logDate = CDate(Left(dirName, 4) & "/" & Mid(dirName, 5, 2) & "/" & Right(dirName, 2))
                         If (DateDiff("d", toDate, logDate) <= 0) Then
                             toPath = gCHATLOGPATH & "\" & dirName & "\" & uhname
@@ -1294,7 +1299,7 @@ Public Class LSActions
 
             End If
 
-            If Not IsLogFileName(uhname) Then
+            If Not _viewLogRequests.Remove(strUser & "|" & period) OrElse Not IsLogFileName(uhname) Then
                 uConnection.Send("Transfer failed!")
                 uConnection.CloseConnection()
                 AnonymousConnections.Remove(uConnection.AnonymousConnectionId)
@@ -1681,6 +1686,8 @@ Public Class LSActions
     Private Shared Sub SaveOfflineMsg(ByVal userNamehostName As String, ByVal msg() As Byte)
 
         Try
+            ' The destination is one folder name, checked as a log file's name is.
+            If Not IsLogFileName(userNamehostName) Then Exit Sub
 
             SyncLock (_lock)
 
@@ -1699,7 +1706,7 @@ Public Class LSActions
             End SyncLock
 
         Catch ex As Exception
-
+            AppendFile("*** Error in SaveOfflineMsg: " & ex.Message)
         End Try
 
     End Sub
@@ -1946,6 +1953,8 @@ Public Class LSActions
         Try
 
             str = BytesToString(data).Split("^"c)
+            ' The destination and the stored file each name one folder or file.
+            If Not IsLogFileName(toUserKey) OrElse Not IsLogFileName(user.Display_Name & "@D@" & str(1)) Then Exit Sub
             fileKey = str(3)
             fri = New FileRouter(user, fileKey, RequestSenderDelegate)
 
@@ -1991,13 +2000,13 @@ Public Class LSActions
                     startSending = True
                 End If
 
-                fri = s2.GetFileRouter(fileKey)
+                If s2 IsNot Nothing Then fri = s2.GetFileRouter(fileKey)
 
                 If fri Is Nothing Then
                     startSending = True
                 End If
 
-                filePath = fri.FileName
+                If fri IsNot Nothing Then filePath = fri.FileName
 
                 If Not File.Exists(filePath) Then
                     startSending = True
@@ -2035,6 +2044,8 @@ Public Class LSActions
                         End Using
                     End Using
                 Catch exp As Exception
+                    ' The file stays for the next offer.
+                    Exit Function
                 End Try
 
                 If (File.Exists(filePath)) Then

@@ -43,7 +43,7 @@ Public Class LSFileUser
 
             SyncLock _lock
 
-                objWriter = File.AppendText("E:\logs\omls_" & User_Id & "_" & Now.ToString("yyyyMMddHHss") & ".txt")
+                objWriter = File.AppendText("E:\logs\omls_" & User_Id & "_" & Now.ToString("yyyyMMddHHmm") & ".txt")
 
                 Using objWriter
                     objWriter.WriteLine(Now.ToString("HH:mm:ss") & vbTab & ftMode)
@@ -247,9 +247,9 @@ Public Class LSUser
                 b += dl
                 m.data = d
                 m.lUser = Me
-                ' Delivery is queued before any log entry, and both work items share the same
-                ' message object.
-                ThreadPool.QueueUserWorkItem(AddressOf ProcessData, m)
+                ' Delivery runs here, so messages keep their order, before any log entry is
+                ' queued; the log work item shares the same message object.
+                ProcessData(m)
                 If gCHATLOG AndAlso d.Length > 0 Then
                     Select Case m.flag
                         Case 2, 3, 12, 13
@@ -394,6 +394,7 @@ Public Class LSUser
                     Else
                         For Each t As String In tos
                             sender = LSUserCollection.GetUser(Val(t))
+                            If sender Is Nothing Then Continue For
                             sbuppers.Append(";" & sender.Display_Name)
                             ChatLog(sender.User_Name & "@" & sender.Host_Name, _displayName, sender.Display_Name, user)
 
@@ -473,8 +474,7 @@ Public Class LSUserCollection
     ''' </summary>
     Public Shared Function GetUsers() As User()
 
-        Dim Temp(0 To _users.Count - 1) As User
-        _users.Values.CopyTo(Temp, 0)
+        Dim Temp() As User = _users.Values.ToArray()
         Return Temp
     End Function
 #Region " Remote Users "
@@ -502,8 +502,7 @@ Public Class LSUserCollection
 
     Public Shared Function GetRemoteUsers() As User()
 
-        Dim Temp(0 To _rusers.Count - 1) As User
-        _rusers.Values.CopyTo(Temp, 0)
+        Dim Temp() As User = _rusers.Values.ToArray()
         Return Temp
     End Function
 

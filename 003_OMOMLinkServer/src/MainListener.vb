@@ -319,9 +319,10 @@ Friend Class MainListener
             Dim bin() As Byte = StringToBytes(Convert.ToChar(18))
             ' Sends one byte, char 18, to BroadcastIP (the limited broadcast address unless ls.cfg
             ' names another) on port 14110. A failure is only printed.
-            Dim conn As New UdpClient
-            conn.Send(bin, bin.Length, ConfigOpt.GetOption("BroadcastIP", "255.255.255.255"), 14110)
-            conn.Close()
+            Using conn As New UdpClient
+                conn.Send(bin, bin.Length, ConfigOpt.GetOption("BroadcastIP", "255.255.255.255"), 14110)
+                conn.Close()
+            End Using
 
         Catch ex As Exception
             Console.WriteLine("***Error in BroadCastLSConnect:" + ex.Message)

@@ -11,11 +11,14 @@ Namespace OMCommon
             End SyncLock
         End Sub
 
-        Public Sub Remove(ByVal item As T)
+        ''' <summary>
+        ''' True when the item was there.
+        ''' </summary>
+        Public Function Remove(ByVal item As T) As Boolean
             SyncLock _list
-                _list.Remove(item)
+                Return _list.Remove(item)
             End SyncLock
-        End Sub
+        End Function
     End Class
 
     ''' <summary>
