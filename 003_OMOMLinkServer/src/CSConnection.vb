@@ -1093,7 +1093,7 @@ Public Class CSConnection
             uname = Split(tmpA(0), "_")(1) : duid = tmpA(3)
             con = tmpA(1)
             If InStr(uname, "@") > 0 Then
-                If uname.IndexOfAny(IO.Path.GetInvalidFileNameChars()) < 0 AndAlso uname.IndexOf("\"c) < 0 Then fileName = uname & ".csv"
+                If LSActions.IsLogFileName(uname & ".csv") Then fileName = uname & ".csv"
                 uhname = uname
             Else
                 Dim u As LSUser = LSUserCollection.GetUser(uname)

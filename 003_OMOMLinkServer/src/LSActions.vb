@@ -1180,7 +1180,7 @@ Public Class LSActions
 
     End Function
 
-    Private Shared Function IsLogFileName(ByVal name As String) As Boolean
+    Friend Shared Function IsLogFileName(ByVal name As String) As Boolean
         ' A backslash is no invalid character under Mono, but MONO_IOMAP takes it as a separator.
         Return Not String.IsNullOrEmpty(name) AndAlso
             name.IndexOfAny(System.IO.Path.GetInvalidFileNameChars()) < 0 AndAlso name.IndexOf("\"c) < 0 AndAlso
