@@ -33,9 +33,11 @@ Public Class CSConnection
             gMyPack = New OMCommon.Packet(LSConfigure.CustomEncryptKey, "PACKET_KEY_PLACEHOLDER")
         End If
 
-        Send(gPack.Pack(Func.StringToBytes((Convert.ToChar(18) & LSConfigure.LicenseKey & "^" & LSConfigure.Server))))
-
+        ' Set before the login goes out, so that the chat server's answer, which may come at once,
+        ' is read as an authenticated frame.
         _userConnection.Authenticated = True
+
+        Send(gPack.Pack(Func.StringToBytes((Convert.ToChar(18) & LSConfigure.LicenseKey & "^" & LSConfigure.Server))))
     End Sub
 
     Public Overrides Sub Send(ByVal b() As Byte)
