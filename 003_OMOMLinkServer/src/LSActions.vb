@@ -407,6 +407,13 @@ Public Class LSActions
             Dim s As String
             s = CUser.L_Id & "_" & CUser.User_Id
 
+            ' A user already taken offline changes nothing, since a later login may hold his id
+            ' now (ids start again at 1 when no one is logged in).
+            SyncLock (_lock)
+                If LSUserCollection.GetUser(CUser.User_Id) IsNot CUser Then Exit Function
+                LSUserCollection.Remove(CUser.User_Id)
+            End SyncLock
+
             If (gCSCONNECTED And LSUserCollection.HasRemoteUsers) Then
                 gCSCon.SendToCS(5, "",
                                 StringToBytes(Convert.ToChar(82) & s & ";"))
@@ -418,8 +425,6 @@ Public Class LSActions
             'Different user ?
             If (SameUser) Then
 
-                LSUserCollection.Remove(CUser.User_Id)
-
                 CUser.Send(Convert.ToChar(3) & "S;")
                 CUser.ExtendTimeOut(False)
 
@@ -427,7 +432,6 @@ Public Class LSActions
 
             Else
 
-                LSUserCollection.Remove(CUser.User_Id)
                 CUser.CloseConnection()
 
             End If
