@@ -182,8 +182,14 @@ Public Class ServerProcess
                                               End SyncLock
                                           End Sub
         _p.BeginOutputReadLine()
-        WaitOutput("Listen IP", 15000)
-        Wait.ForPort(OM.OMLinkServer.Constants.LINK_SERVER_PORT, 15)
+        Try
+            WaitOutput("Listen IP", 15000)
+            Wait.ForPort(OM.OMLinkServer.Constants.LINK_SERVER_PORT, 15)
+        Catch
+            ' A server that did not come up is not left running into the next test.
+            Dispose()
+            Throw
+        End Try
     End Sub
 
     Public ReadOnly Property Output As String
