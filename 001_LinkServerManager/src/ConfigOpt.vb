@@ -21,12 +21,8 @@ Public Class ConfigOpt
         mConfigFileName = ConfigFile
         DSoptions = New DataSet("ConfigOpt")
         If File.Exists(ConfigFile) Then
-            Try
-                DSoptions.ReadXml(ConfigFile)
-            Catch
-                ' A damaged file is not replaced by an empty set: the caller gets the error.
-                Throw
-            End Try
+            ' A damaged file is not replaced by an empty set: the caller gets the error.
+            DSoptions.ReadXml(ConfigFile)
         End If
         If DSoptions.Tables.Count = 0 Then
             NewData()
