@@ -134,7 +134,6 @@ Public Class WinSocket
                 recvBuffer.Dispose()
             End If
         Catch
-        Finally
         End Try
     End Sub
 
