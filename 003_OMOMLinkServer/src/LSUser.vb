@@ -28,7 +28,6 @@ Public Class LSFileUser
 
     Protected Overrides Sub onDisconnected(s As OMConnection, e As EventArgs)
         RaiseEvent_Disconnected(Me, e)
-        s = Nothing
 
     End Sub
 
@@ -55,10 +54,6 @@ Public Class LSFileUser
             End SyncLock
         Catch DirNotFoundEx As DirectoryNotFoundException
 
-            Try
-
-            Catch
-            End Try
         Catch ex As Exception
 
         End Try
@@ -230,16 +225,16 @@ Public Class LSUser
                 If _received.Length - b < 4 + CInt(dLen) + frameLen Then Exit Sub
 
                 m = New LSUser.LSMessage
-                b += CUShort(2)
+                b += 2
                 m.dest = System.Text.Encoding.GetEncoding("ISO-8859-1").GetString(_received, b, dLen)
                 b += dLen
                 ' The flag byte counts toward the frame length, so the data is one byte shorter.
                 dl = CUShort(frameLen - 1)
 
-                b += CUShort(2)
+                b += 2
                 m.flag = _received(b)
 
-                b += CUShort(1)
+                b += 1
                 ' With a frame length of 1 this gives an empty array, which skips chat logging
                 ' below.
                 ReDim d(dl - 1)
@@ -260,7 +255,7 @@ Public Class LSUser
                                 ' exists before it is read.
                                 If d.Length >= 2 AndAlso d.Length > CInt(d(0) * 256 Or d(1)) + 2 Then
                                     c = 0
-                                    dt = CUShort((d(c) * 256 Or d(c + 1)))
+                                    dt = CUShort(d(c) * 256 Or d(c + 1))
                                     c = CUShort(dt + 2)
                                     Select Case d(c)
                                         Case 1, 58, 52, 60, 53
@@ -285,9 +280,9 @@ Public Class LSUser
                     Exit Sub
                     'Exit function since no more data
                 Else
-                    Dim replace(UBound(_received) - b) As Byte
-                    Buffer.BlockCopy(_received, b, replace, 0, _received.Length - b)
-                    _received = replace
+                    Dim rest(UBound(_received) - b) As Byte
+                    Buffer.BlockCopy(_received, b, rest, 0, _received.Length - b)
+                    _received = rest
 
                 End If
             Loop
@@ -318,57 +313,57 @@ Public Class LSUser
     ''' </summary>
     Private Sub LogData(ByVal m As LSUser.LSMessage)
         Dim destId As Integer
-        Dim user As String, sender As LSUser, rUser As RUser
+        Dim text As String, recipient As LSUser, rUser As RUser
         Dim destHash As String = ""
         ' Starting at 1 skips the type byte at index 0 when there is no "L" sender prefix.
         Dim dl As UShort = 1
         Dim dt As UShort = 0
         Dim ufromLS As String = ""
 
-        Dim x As UShort = m.data(0)
+        Dim msgType As UShort = m.data(0)
         Try
             Dim type As String = Left(m.dest, 1)
             Select Case type
                 Case "L"
                     dl = 0
-                    dt = CUShort((m.data(dl) * 256 Or m.data(dl + 1)))
-                    dl += CUShort(2)
+                    dt = CUShort(m.data(dl) * 256 Or m.data(dl + 1))
+                    dl += 2
                     ufromLS = System.Text.Encoding.GetEncoding("ISO-8859-1").GetString(m.data, dl, dt)
                     dl += dt
-                    x = m.data(dl)
+                    msgType = m.data(dl)
                     ' The destination minus its leading letter gives the id, and remote users are
                     ' keyed as "id_name".
                     destId = Mid(m.dest, 2)
                     destHash = destId & "_" & ufromLS
-                    dl += CUShort(1)
+                    dl += 1
                 Case "K"
 
                     destHash = "0_" & Mid(m.dest, 2)
             End Select
 
-            Select Case x
+            Select Case msgType
                 Case 1, 60, 53
                     ' Only the text before the first "^" is logged.
-                    user = Split(BytesToString(m.data, CInt(dl), m.data.Length - dl), "^")(0)
+                    text = Split(BytesToString(m.data, CInt(dl), m.data.Length - dl), "^")(0)
                     ' Val of an "L" or "K" destination is 0, so only numeric destinations are
                     ' looked up as local users.
                     If Val(m.dest) > 0 Then
-                        sender = LSUserCollection.GetUser(Val(m.dest))
-                        ChatLog(_userName & "@" & _hostName, _displayName, sender.Display_Name, user)
+                        recipient = LSUserCollection.GetUser(Val(m.dest))
+                        ChatLog(_userName & "@" & _hostName, _displayName, recipient.Display_Name, text)
                         ' The message is logged once under the sender's account and once under the
                         ' recipient's.
-                        ChatLog(sender.User_Name & "@" & sender.Host_Name, _displayName, sender.Display_Name, user)
+                        ChatLog(recipient.User_Name & "@" & recipient.Host_Name, _displayName, recipient.Display_Name, text)
                     Else
                         rUser = LSUserCollection.GetRemoteUser(destHash)
-                        ChatLog(_userName & "@" & _hostName, _displayName, rUser.Display_Name, user)
+                        ChatLog(_userName & "@" & _hostName, _displayName, rUser.Display_Name, text)
 
                     End If
 
 
                 Case 58, 52
                     Dim tos() As String = Split(m.dest, ";")
-                    Dim sbuppers As New System.Text.StringBuilder
-                    user = Split(BytesToString(m.data, CInt(dl), m.data.Length - dl), "^")(0)
+                    Dim toNames As New System.Text.StringBuilder
+                    text = Split(BytesToString(m.data, CInt(dl), m.data.Length - dl), "^")(0)
                     ' Flags 2 and 3 address remote users, and any other flag takes the destination
                     ' as ";"-separated local ids.
                     If m.flag = 2 Or m.flag = 3 Then
@@ -376,16 +371,16 @@ Public Class LSUser
                             tos = Split(ufromLS, ";")
                             For Each t As String In tos
                                 rUser = LSUserCollection.GetRemoteUser(destId & "_" & t)
-                                sbuppers.Append(";" & rUser.Display_Name)
+                                toNames.Append(";" & rUser.Display_Name)
                             Next
                         Else
                             If destHash <> "" Then
                                 rUser = LSUserCollection.GetRemoteUser(destHash)
-                                sbuppers.Append(";" & rUser.Display_Name)
+                                toNames.Append(";" & rUser.Display_Name)
                             Else
                                 For Each t As String In tos
                                     rUser = LSUserCollection.GetRemoteUser("0_" & t)
-                                    sbuppers.Append(";" & rUser.Display_Name)
+                                    toNames.Append(";" & rUser.Display_Name)
                                 Next
 
                             End If
@@ -393,17 +388,17 @@ Public Class LSUser
                         End If
                     Else
                         For Each t As String In tos
-                            sender = LSUserCollection.GetUser(Val(t))
-                            If sender Is Nothing Then Continue For
-                            sbuppers.Append(";" & sender.Display_Name)
-                            ChatLog(sender.User_Name & "@" & sender.Host_Name, _displayName, sender.Display_Name, user)
+                            recipient = LSUserCollection.GetUser(Val(t))
+                            If recipient Is Nothing Then Continue For
+                            toNames.Append(";" & recipient.Display_Name)
+                            ChatLog(recipient.User_Name & "@" & recipient.Host_Name, _displayName, recipient.Display_Name, text)
 
                         Next
 
                     End If
 
                     ' Substring(1) drops the leading ";" added before each recipient name.
-                    ChatLog(_userName & "@" & _hostName, _displayName, sbuppers.ToString.Substring(1), user)
+                    ChatLog(_userName & "@" & _hostName, _displayName, toNames.ToString.Substring(1), text)
 
             End Select
         Catch
@@ -474,8 +469,7 @@ Public Class LSUserCollection
     ''' </summary>
     Public Shared Function GetUsers() As User()
 
-        Dim Temp() As User = _users.Values.ToArray()
-        Return Temp
+        Return _users.Values.ToArray()
     End Function
 #Region " Remote Users "
     Public Shared Sub AddRemoteUser(ByVal key As String, ByVal user As User)
@@ -495,15 +489,12 @@ Public Class LSUserCollection
         Return _rusers.ContainsKey(key)
     End Function
     Public Shared Function GetRemoteUser(ByVal key As String) As User
-        Dim user As User = _rusers(key)
-
-        Return user
+        Return _rusers(key)
     End Function
 
     Public Shared Function GetRemoteUsers() As User()
 
-        Dim Temp() As User = _rusers.Values.ToArray()
-        Return Temp
+        Return _rusers.Values.ToArray()
     End Function
 
     Public Shared Sub RemoveAllRemoteUsers()
