@@ -37,7 +37,7 @@ Public Class CSConnection
         ' is read as an authenticated frame.
         _userConnection.Authenticated = True
 
-        Send(gPack.Pack(Func.StringToBytes((Convert.ToChar(18) & LSConfigure.LicenseKey & "^" & LSConfigure.Server))))
+        Send(gPack.Pack(Func.StringToBytes(Convert.ToChar(18) & LSConfigure.LicenseKey & "^" & LSConfigure.Server)))
     End Sub
 
     Public Overrides Sub Send(ByVal b() As Byte)
@@ -83,7 +83,7 @@ Public Class CSConnection
     Private Sub SplitData(ByVal bData As Byte())
         Try
             Dim oldLength As Integer
-            Dim lb2, dataPointer, d2Pointer, destLen, dataLen As Short
+            Dim frameLen, dataPointer, d2Pointer, destLen, dataLen As Short
             Dim csm As CSMessage
             If _received Is Nothing Then _received = bData Else oldLength = _received.Length : ReDim Preserve _received(_received.Length + bData.Length - 1) : Buffer.BlockCopy(bData, LBound(bData), _received, oldLength, bData.Length)
 
@@ -91,13 +91,13 @@ Public Class CSConnection
                 csm = New CSMessage
                 dataPointer = LBound(_received)
 
-                lb2 = (_received(dataPointer) * 256 Or _received(dataPointer + 1))
+                frameLen = _received(dataPointer) * 256 Or _received(dataPointer + 1)
                 dataPointer += 2
 
                 csm.flag = _received(dataPointer)
                 dataPointer += 1
 
-                dataLen = lb2 - 1
+                dataLen = frameLen - 1
                 Dim sData(dataLen - 1) As Byte
                 Buffer.BlockCopy(_received, dataPointer, sData, 0, dataLen)
 
@@ -107,37 +107,37 @@ Public Class CSConnection
                 d2Pointer = 0
                 Select Case csm.flag
                     Case 1, 3, 15
-                        csm.data = EncByteToString(sData)
+                        csm.data = DecToByte(sData)
                         If csm.data.Length = 1 Then _received = Nothing : Exit Sub
                     Case 8, 23
                         Dim bDest As Byte() = sData
-                        destLen = (bDest(d2Pointer) * 256 Or bDest(d2Pointer + 1))
+                        destLen = bDest(d2Pointer) * 256 Or bDest(d2Pointer + 1)
                         d2Pointer += 2
                         csm.dest = Encoding.GetEncoding("ISO-8859-1").GetString(bDest, d2Pointer, destLen)
                         d2Pointer += destLen
                         destLen += 2
                         dataLen -= destLen
-                        Dim tmpNB(dataLen - 1) As Byte
-                        Buffer.BlockCopy(bDest, d2Pointer, tmpNB, 0, dataLen)
-                        csm.data = EncByteToString(tmpNB)
+                        Dim msgData(dataLen - 1) As Byte
+                        Buffer.BlockCopy(bDest, d2Pointer, msgData, 0, dataLen)
+                        csm.data = DecToByte(msgData)
                         If csm.data.Length = 1 Then _received = Nothing : Exit Sub
                     Case 2, 9, 10
                         Dim bDest As Byte()
                         If csm.flag = 2 Then
-                            bDest = EncByteToString(sData)
+                            bDest = DecToByte(sData)
                             If bDest.Length = 1 Then _received = Nothing : Exit Sub
                         Else
                             bDest = sData
                         End If
-                        destLen = (bDest(d2Pointer) * 256 Or bDest(d2Pointer + 1))
+                        destLen = bDest(d2Pointer) * 256 Or bDest(d2Pointer + 1)
                         d2Pointer += 2
                         csm.dest = Encoding.GetEncoding("ISO-8859-1").GetString(bDest, d2Pointer, destLen)
                         d2Pointer += destLen
                         destLen += 2
                         dataLen = UBound(bDest) + 1 - destLen
-                        Dim tmpNB(dataLen - 1) As Byte
-                        Buffer.BlockCopy(bDest, d2Pointer, tmpNB, 0, dataLen)
-                        csm.data = tmpNB
+                        Dim msgData(dataLen - 1) As Byte
+                        Buffer.BlockCopy(bDest, d2Pointer, msgData, 0, dataLen)
+                        csm.data = msgData
                 End Select
 
                 ' Processed here, so messages keep their order
@@ -147,9 +147,9 @@ Public Class CSConnection
                     _received = Nothing
                     Exit Sub
                 End If
-                Dim tmpN((UBound(_received) - dataPointer)) As Byte
-                Buffer.BlockCopy(_received, dataPointer, tmpN, 0, _received.Length - dataPointer)
-                _received = tmpN
+                Dim rest(UBound(_received) - dataPointer) As Byte
+                Buffer.BlockCopy(_received, dataPointer, rest, 0, _received.Length - dataPointer)
+                _received = rest
             End While
         Catch ex As Exception
             ValidData()
@@ -210,7 +210,6 @@ Public Class CSConnection
             CloseConnection()
             Exit Sub
         End If
-        Dim bdataString As String = ""
         Try
             If gTrace Then Console.WriteLine("PD-CS: " & flag & " - " & dest & " - " & Func.BytesToString(bdata))
             '*** Messages from chatserver
@@ -340,9 +339,9 @@ Public Class CSConnection
         Dim u As New RUser
         data = Split(data, ";")(0)
         Dim parts() As String = Split(data, "^")
-        Dim dOn As String = ""
-        Dim tmpv() As String = parts(12).Split("_")
-        Dim L_Id As Long = tmpv(0), User_Id As Long = tmpv(1)
+        Dim localUsers As String = ""
+        Dim ids() As String = parts(12).Split("_")
+        Dim L_Id As Long = ids(0), User_Id As Long = ids(1)
         With u
             .L_Id = L_Id : .User_Id = User_Id
             .Host_Name = LCase(parts(0))
@@ -351,10 +350,9 @@ Public Class CSConnection
             .Group_Name = LCase(parts(4))
             If L_Id = 0 Then .Details = String.Join("^", parts, 0, 13) Else .Details = data
             If .L_Id = 0 Then
-                dOn = parts(13)
-                .FilterType = dOn
+                .FilterType = parts(13)
                 .FilterUsers = LCase(parts(14))
-                If dOn = "AL" Or dOn = "" Then .FilterUsers = ""
+                If .FilterType = "AL" Or .FilterType = "" Then .FilterUsers = ""
             Else
                 .FilterUsers = ""
             End If
@@ -363,12 +361,12 @@ Public Class CSConnection
         LSUserCollection.AddRemoteUser(L_Id & "_" & User_Id, u)
         If u.FilterUsers = "" Then
             SendGroupMsg(Convert.ToChar(61) & data & ";")
-            If L_Id = 0 Then dOn = LSActions.Collect_Local_Users(0)
+            If L_Id = 0 Then localUsers = LSActions.Collect_Local_Users(0)
         Else
             LSActions.SendFilterGroupMsg("", Convert.ToChar(61) & u.Details & ";", u)
-            If L_Id = 0 Then dOn = Collect_Filter_Local_Users(u)
+            If L_Id = 0 Then localUsers = Collect_Filter_Local_Users(u)
         End If
-        If dOn <> "" Then SendMessgeByBatch(("K" & User_Id), Convert.ToChar(13), dOn, ";")
+        If localUsers <> "" Then SendMessgeByBatch("K" & User_Id, Convert.ToChar(13), localUsers, ";")
         ThreadPool.QueueUserWorkItem(AddressOf CheckOfflineMsgForRU, u)
         Return True
     End Function
@@ -377,14 +375,14 @@ Public Class CSConnection
         Dim ru As RUser = LSUserCollection.GetRemoteUser(LS_RemoteUserKey)
         If ru Is Nothing Then Exit Function
 
-        Dim strDOn As String
+        Dim localUsers As String
         If ru.FilterUsers = "" Then
-            strDOn = LSActions.Collect_Local_Users(0)
+            localUsers = LSActions.Collect_Local_Users(0)
         Else
-            strDOn = Collect_Filter_Local_Users(ru)
+            localUsers = Collect_Filter_Local_Users(ru)
         End If
 
-        If strDOn <> "" Then SendMessgeByBatch((LS_RemoteUserKey.Split("_")(1)), Convert.ToChar(49), strDOn, ";")
+        If localUsers <> "" Then SendMessgeByBatch(LS_RemoteUserKey.Split("_")(1), Convert.ToChar(49), localUsers, ";")
         Return True
     End Function
 
@@ -393,7 +391,6 @@ Public Class CSConnection
 
             SendGroupMsg(Convert.ToChar(82) & data)
             Dim userKey As String = Split(data, ";")(0)
-            Dim uhname As String = ""
             If LSUserCollection.CheckRemoteUserExists(userKey) Then LSUserCollection.RemoveRemoteUser(userKey)
         Catch ex As Exception
             Func.AppendFile("Remote_User_Offline: " & ex.Message)
@@ -455,17 +452,17 @@ Public Class CSConnection
     End Function
     Private Sub SendMessgeByBatch(ByVal dest As String, ByVal cmd As String, ByVal msg As String, ByVal sEOM As String)
         Dim tmpMsg() As String = Split(msg, Chr(10))
-        Dim tmpdivided As Int16 = 20
-        Dim tmpMsgCount As Int16 = (UBound(tmpMsg) + 1) \ tmpdivided
+        Dim batchSize As Int16 = 20
+        Dim tmpMsgCount As Int16 = (UBound(tmpMsg) + 1) \ batchSize
         Dim msgIndex As Int16, tmpMsg2 As String
-        If (UBound(tmpMsg) + 1) Mod tmpdivided = 0 Then tmpMsgCount -= 1
+        If (UBound(tmpMsg) + 1) Mod batchSize = 0 Then tmpMsgCount -= 1
 
         If tmpMsgCount > 0 Then
             For msgIndex = 0 To tmpMsgCount - 1
-                tmpMsg2 = String.Join(Chr(10), tmpMsg, msgIndex * tmpdivided, tmpdivided)
+                tmpMsg2 = String.Join(Chr(10), tmpMsg, msgIndex * batchSize, batchSize)
                 SendToCS(7, dest, Func.Compress(cmd & tmpMsg2 & sEOM))
             Next
-            tmpMsg2 = String.Join(Chr(10), tmpMsg, msgIndex * tmpdivided, UBound(tmpMsg) - (msgIndex * tmpdivided) + 1)
+            tmpMsg2 = String.Join(Chr(10), tmpMsg, msgIndex * batchSize, UBound(tmpMsg) - (msgIndex * batchSize) + 1)
             SendToCS(7, dest, Func.Compress(cmd & tmpMsg2 & sEOM))
         Else
             SendToCS(7, dest, Func.Compress(cmd & msg & sEOM))
@@ -481,7 +478,7 @@ Public Class CSConnection
         RemoteLinkServerId = Split(RemoteLinkServerId, ";")(0)
         LSUserCollection.AddRemoteUser(RemoteLinkServerId, Nothing)
         Dim sRUsers As String = LSActions.Collect_Local_Users(0)
-        If sRUsers <> "" Then SendMessgeByBatch(("L" & RemoteLinkServerId), Convert.ToChar(132) & gLINKSERVERID & "^", sRUsers, "")
+        If sRUsers <> "" Then SendMessgeByBatch("L" & RemoteLinkServerId, Convert.ToChar(132) & gLINKSERVERID & "^", sRUsers, "")
     End Function
     Public Function AddLinkServers(ByVal data As String) As Boolean
         Dim tmpA() As String = Split(data, Chr(10))
@@ -508,7 +505,6 @@ Public Class CSConnection
                     If ru Is Nothing Then Continue For
 
                     If ru.L_Id = key Then LSUserCollection.RemoveRemoteUser(ru.L_Id & "_" & ru.User_Id)
-                    ru = Nothing
                 Catch ex As Exception
                 End Try
             Next
@@ -524,7 +520,7 @@ Public Class CSConnection
         RemoteLSUsers = Mid(RemoteLSUsers, InStr(1, RemoteLSUsers, "^") + 1)
         Dim tmpA2() As String = Split(RemoteLSUsers, Chr(10))
         If L_Id = 0 Then sRUsers = LSActions.Collect_Local_Users(0)
-        Dim rStr As String, tmpS As String, sDon As String
+        Dim rStr As String, tmpS As String, localUsers As String
         Try
             For Each tmpS In tmpA2
                 If tmpS = "" Then Continue For
@@ -544,8 +540,8 @@ Public Class CSConnection
                         Else
                             LSActions.SendFilterGroupMsg("", Convert.ToChar(61) & .Details & ";", tmpU)
                         End If
-                        If .FilterUsers = "" Then sDon = sRUsers Else sDon = Collect_Filter_Local_Users(tmpU)
-                        If sDon <> "" Then SendMessgeByBatch(("K" & .User_Id), Convert.ToChar(13), sDon, ";")
+                        If .FilterUsers = "" Then localUsers = sRUsers Else localUsers = Collect_Filter_Local_Users(tmpU)
+                        If localUsers <> "" Then SendMessgeByBatch("K" & .User_Id, Convert.ToChar(13), localUsers, ";")
 
                     Else
                         SendGroupMsg(Convert.ToChar(61) & .Details & ";")
@@ -814,7 +810,7 @@ Public Class CSConnection
                 fileObject = u.GetFileRouter(filekey)
                 If Not fileObject Is Nothing Then
                     If fileObject.FileName <> "" And InStr(fileObject.FileName, "@D@") > 0 Then
-                        If File.Exists((fileObject.FileName)) Then File.Delete(fileObject.FileName)
+                        If File.Exists(fileObject.FileName) Then File.Delete(fileObject.FileName)
                         CheckOfflineMsgForRU(u)
                     End If
                     fileObject.CloseTransfer(True)
@@ -829,7 +825,6 @@ Public Class CSConnection
         End Try
     End Function
     Public Function File_Transfer_Cancel(ByVal filekey As String) As Boolean
-        Dim fileObject As FileRouterLS = Nothing
         Try
             RemoveFileSendQueue(Split(filekey, ";")(0))
 
@@ -841,7 +836,7 @@ Public Class CSConnection
 
     Private Function SendToFileSender(ByVal s As OMUser.User, ByVal the_from As OMUser.User, ByVal dest As String, ByVal fileKey As String, ByVal trans_event As OMUser.FileRouter.Transfer_Event) As Boolean
         If trans_event = OMUser.FileRouter.Transfer_Event.File_Send_Init Then
-            Dim bytes() As Byte = gPack.Pack(Func.StringToBytes((Convert.ToChar(38) & gCOMPANYID & "|" & dest & "|L" & gLINKSERVERID & "|" & fileKey)))
+            Dim bytes() As Byte = gPack.Pack(Func.StringToBytes(Convert.ToChar(38) & gCOMPANYID & "|" & dest & "|L" & gLINKSERVERID & "|" & fileKey))
 
             Try
                 If TypeOf the_from Is CSAXConnection Then
@@ -864,7 +859,7 @@ Public Class CSConnection
 #End Region
 
 #Region "Chatserver - Utilities"
-    Private Function EncByteToString(ByVal bdata() As Byte) As Byte()   'remove 11 encrytion
+    Private Function DecToByte(ByVal bdata() As Byte) As Byte()   'remove 11 encrytion
         If LSConfigure.NeedEncrypt Then Return gMyPack.UnPack(bdata)
         Return bdata
     End Function
@@ -909,13 +904,13 @@ Public Class CSConnection
                 'find offline message files, if any send and delete it
                 Dim tmpSent As Boolean = False
                 If System.IO.Directory.Exists(uPath & "\File") Then
-                    Dim di As New IO.DirectoryInfo((uPath & "\File"))
+                    Dim di As New IO.DirectoryInfo(uPath & "\File")
                     Dim fiArray As IO.FileInfo() = di.GetFiles("*.*")
                     If fiArray.Length > 0 Then
                         For Each fi In fiArray
                             Try
                                 Using fstream As FileStream = fi.OpenRead()
-                                    tmpA = Split((fi.Name), "@D@")
+                                    tmpA = Split(fi.Name, "@D@")
                                     If tmpA.Length > 1 Then
                                         tmpSent = True : msgfileCount += 1
                                         Dim dest As String = "O" & fiArray.Length & "~" & u.L_Id & "~" & u.User_Id & "0"
@@ -945,14 +940,14 @@ Public Class CSConnection
                         Next
 
                         If Not tmpSent Then
-                            SendOfflineMessage((uPath), u)
+                            SendOfflineMessage(uPath, u)
                         End If
                     Else
-                        SendOfflineMessage((uPath), u)
+                        SendOfflineMessage(uPath, u)
 
                     End If
                 Else
-                    SendOfflineMessage((uPath), u)
+                    SendOfflineMessage(uPath, u)
                 End If
             Next
         Catch ex As Exception
@@ -961,7 +956,7 @@ Public Class CSConnection
 
     End Sub
     Private Shared Sub SendOfflineMessage(ByVal path As String, ByVal u As RUser)
-        Dim di As New IO.DirectoryInfo((path))
+        Dim di As New IO.DirectoryInfo(path)
         Dim aryFi As IO.FileInfo() = di.GetFiles("*.txt")
 
         Dim fi As IO.FileInfo
@@ -973,7 +968,7 @@ Public Class CSConnection
                 length = fs.Length
 
                 If length > 0 Then
-                    Dim fileBytes() As Byte = New Byte((length - 1)) {}
+                    Dim fileBytes() As Byte = New Byte(length - 1) {}
                     fs.Read(fileBytes, 0, length)
                     If u.L_Id = 0 Then
                         gCSCon.SendToCS(2, "K" & u.User_Id, LSActions.EncToByte(fileBytes))
@@ -995,7 +990,7 @@ Public Class CSConnection
         If ru Is Nothing Then Exit Function
 
         fileR = CType(ru.GetFileRouter(fileKey), FileRouterLS)
-        If Not fileR Is Nothing Then fileR.File_SendStart_toCS(gPack.Pack(Func.StringToBytes((Convert.ToChar(36) & gCOMPANYID & "|L" & gLINKSERVERID & "|" & fileKey))))
+        If Not fileR Is Nothing Then fileR.File_SendStart_toCS(gPack.Pack(Func.StringToBytes(Convert.ToChar(36) & gCOMPANYID & "|L" & gLINKSERVERID & "|" & fileKey)))
     End Function
     Public Shared Sub SendOfflineFileToRemote(ByVal uKey As String, ByVal fileKey As String)
         Dim fr As FileRouterLS = Nothing
@@ -1016,9 +1011,9 @@ Public Class CSConnection
 
                         Using br As BinaryReader = New BinaryReader(fsStream)
                             Dim i As Long
-                            fileLength = (br.BaseStream.Length)
+                            fileLength = br.BaseStream.Length
 
-                            For i = 1 To (fileLength \ BlockSize)
+                            For i = 1 To fileLength \ BlockSize
                                 bytes = br.ReadBytes(BlockSize)
                                 fr.sendtoSingleUser(LSActions.FPack(bytes, blockCount))
                                 blockCount += 1
@@ -1026,7 +1021,6 @@ Public Class CSConnection
                             Next i
                             If fileLength Mod BlockSize <> 0 Then
                                 Dim restBytesLen As Integer = fileLength Mod BlockSize
-                                ReDim bytes(restBytesLen - 1)
                                 bytes = br.ReadBytes(restBytesLen)
 
                                 fr.sendtoSingleUser(LSActions.FPack(bytes, blockCount))
@@ -1045,17 +1039,17 @@ Public Class CSConnection
 
     End Sub
     Private Shared Sub SendOfflineMsgAfterFileSent(ByVal rUser As RUser, ByVal fPath As String)
-        Dim roundInt As Int16
-        roundInt = InStrRev(fPath, "\")
-        If roundInt > 0 Then
-            fPath = Mid(fPath, 1, roundInt - 1)
+        Dim lastSlash As Int16
+        lastSlash = InStrRev(fPath, "\")
+        If lastSlash > 0 Then
+            fPath = Mid(fPath, 1, lastSlash - 1)
             If IO.Directory.Exists(fPath) Then
-                Dim di As New IO.DirectoryInfo((fPath))
+                Dim di As New IO.DirectoryInfo(fPath)
                 Dim aryFi As IO.FileInfo() = di.GetFiles("*.*")
                 If aryFi.Length <= 1 Then
-                    roundInt = InStrRev(fPath, "\")
-                    If roundInt > 0 Then
-                        fPath = Mid(fPath, 1, roundInt - 1)
+                    lastSlash = InStrRev(fPath, "\")
+                    If lastSlash > 0 Then
+                        fPath = Mid(fPath, 1, lastSlash - 1)
                         SendOfflineMessage(fPath, rUser)
                     End If
                 End If
@@ -1222,11 +1216,11 @@ Public Class CSConnection
             Dim fldArray As IO.DirectoryInfo() = di.GetDirectories()
             Dim blockSize As Int32 = 1019
             Dim pCount As Long = 1
-            Dim quot As Int32
+            Dim i As Int32
             Dim fileLength As Long
             Dim bytes() As Byte
             Dim tmpDate As Date
-            Dim filer As String = Chr(34)
+            Dim quote As String = Chr(34)
             For Each fi In fldArray
                 Dim selFolder As String = fi.Name
                 Dim fpath As String = gCHATLOGPATH & "\" & selFolder & "\" & duid
@@ -1236,18 +1230,17 @@ Public Class CSConnection
                     If (tmpDate >= edate And tmpDate <= stDate) Or pType = "All" Then
                         Using fsStream As FileStream = New FileStream(fpath, FileMode.Open)
                             fsStream.Position = 0
-                            fileObj.sendtoSingleUser(LSActions.FPack(Func.StringToBytes((filer & tmpDate.ToString("MMM dd,yy") & filer & "," & filer & " " & filer & "," & filer & " " & filer & "," & filer & " " & filer & vbNewLine)), pCount))
+                            fileObj.sendtoSingleUser(LSActions.FPack(Func.StringToBytes(quote & tmpDate.ToString("MMM dd,yy") & quote & "," & quote & " " & quote & "," & quote & " " & quote & "," & quote & " " & quote & vbNewLine), pCount))
                             pCount += 1
                             Using br As BinaryReader = New BinaryReader(fsStream)
                                 fileLength = br.BaseStream.Length
-                                For quot = 1 To CInt(fileLength \ blockSize)
+                                For i = 1 To CInt(fileLength \ blockSize)
                                     bytes = br.ReadBytes(blockSize)
                                     fileObj.sendtoSingleUser(LSActions.FPack(bytes, pCount))
                                     pCount += 1
-                                Next quot
+                                Next i
                                 If fileLength Mod blockSize <> 0 Then
                                     Dim restBytesLen As Int32 = fileLength Mod blockSize
-                                    ReDim bytes(restBytesLen - 1)
                                     bytes = br.ReadBytes(restBytesLen)
                                     fileObj.sendtoSingleUser(LSActions.FPack(bytes, pCount))
                                     pCount += 1
@@ -1270,20 +1263,20 @@ Public Class CSConnection
             Select Case aType
                 Case Is = 1, 60, 53, 58, 52
                     data = Mid(data, 2)
-                    Dim tmp() As String = Split(data, "^"), toname As String, ru As RUser
+                    Dim tmp() As String = Split(data, "^"), fromName As String, ru As RUser
                     Select Case aType
                         Case Is = 52
                             ru = LSUserCollection.GetRemoteUser(tmp(2))
-                            toname = ru.Display_Name
+                            fromName = ru.Display_Name
                         Case Is = 53
-                            toname = tmp(7)
+                            fromName = tmp(7)
                         Case Is = 60
-                            toname = tmp(4)
+                            fromName = tmp(4)
                         Case Else
                             ru = LSUserCollection.GetRemoteUser(tmp(1))
-                            toname = ru.Display_Name
+                            fromName = ru.Display_Name
                     End Select
-                    ChatLog(lm.uhname, toname, lm.dname, tmp(0))
+                    ChatLog(lm.uhname, fromName, lm.dname, tmp(0))
             End Select
         Catch ex As Exception
         End Try
