@@ -398,8 +398,6 @@ Public Class LSActions
 
     Public Shared Function Offline_Process(ByVal CUser As LSUser, Optional ByVal SameUser As Boolean = False) As Boolean
 
-        Dim details As String = ""
-
         Offline_Process = False
 
         Try
@@ -852,11 +850,9 @@ Public Class LSActions
         uConnection.CloseConnection()
         AnonymousConnections.Remove(uConnection.AnonymousConnectionId)
 
-        uConnection = Nothing
-
     End Sub
 
-    Public Shared Function FPack(ByVal bMsg() As Byte, ByVal pos As Int64)
+    Public Shared Function FPack(ByVal bMsg() As Byte, ByVal pos As Int64) As Byte()
 
         Dim dataLen As Integer = UBound(bMsg) - LBound(bMsg) + 1
 
@@ -927,8 +923,7 @@ Public Class LSActions
 
     Public Shared Function File_AcceptResponse(ByVal uConnection As OMConnection, ByVal strData As String) As Boolean
 
-        Dim stringSeparators As String = "|"
-        Dim stringArray = strData.Split(CChar(stringSeparators))
+        Dim stringArray = strData.Split("|"c)
 
         Dim fri As FileRouterLS = Nothing
         Try
@@ -980,13 +975,11 @@ Public Class LSActions
 
     Public Shared Function File_SendStart(ByVal uConnection As OMConnection, ByVal strData As String) As Boolean
 
-        Dim stringSeparators As String = "|"
-        Dim stringArray = strData.Split(CChar(stringSeparators))
+        Dim stringArray = strData.Split("|"c)
 
         Dim fri As FileRouterLS = Nothing
         Try
 
-            Dim sLSUid As String = stringArray(0)
             Dim fileKey As String = stringArray(1)
 
             strData = Convert.ToChar(36) & gCOMPANYID & "|L" & gLINKSERVERID & "|" & fileKey
@@ -1014,7 +1007,6 @@ Public Class LSActions
                 uConnection.Send("Transfer failed!")
                 uConnection.CloseConnection()
                 AnonymousConnections.Remove(uConnection.AnonymousConnectionId)
-                uConnection = Nothing
                 Return False
             End If
 
@@ -1096,13 +1088,12 @@ Public Class LSActions
             If (uhname <> "") AndAlso IsLogFileName(uhname) Then
 
                 Dim fromPath As String
-                Dim now1, toDate, fromDate, fdate As Date
+                Dim toDate, fromDate, fdate As Date
                 Dim dirNames() As DirectoryInfo
                 Dim dirName As String
 
 
-                now1 = Now()
-                toDate = CDate(now1.ToString("d"))
+                toDate = CDate(Now().ToString("d"))
 
                 Select Case period
                     Case "T"
@@ -1295,7 +1286,6 @@ Public Class LSActions
                     uConnection.Send("Transfer failed!")
                     uConnection.CloseConnection()
                     AnonymousConnections.Remove(uConnection.AnonymousConnectionId)
-                    uConnection = Nothing
                     Return False
                 End If
 
@@ -1307,19 +1297,17 @@ Public Class LSActions
                 uConnection.Send("Transfer failed!")
                 uConnection.CloseConnection()
                 AnonymousConnections.Remove(uConnection.AnonymousConnectionId)
-                uConnection = Nothing
                 Return False
             End If
 
             uConnection.Authenticated = True
 
             Dim fromPath As String
-            Dim now1, toDate, fromDate, fdate As Date
+            Dim toDate, fromDate, fdate As Date
             Dim dirNames() As DirectoryInfo
             Dim dirName As String
 
-            now1 = Now()
-            toDate = CDate(now1.ToString("d"))
+            toDate = CDate(Now().ToString("d"))
 
             Select Case period
                 Case "T"
@@ -1381,8 +1369,6 @@ Public Class LSActions
                             If ((totLen Mod mb_len) <> 0) Then
 
                                 pos = CInt(totLen Mod mb_len)
-
-                                ReDim sData(pos - 1)
 
                                 sData = reader.ReadBytes(pos)
 
@@ -1459,8 +1445,7 @@ Public Class LSActions
 
     Public Shared Function LocalFile_AcceptResponse(ByVal uConnection As OMConnection, ByVal strData As String) As Boolean
 
-        Dim stringSeparators As String = "|"
-        Dim stringArray = strData.Split(CChar(stringSeparators))
+        Dim stringArray = strData.Split("|"c)
 
         Dim fri As FileRouter = Nothing
 
@@ -1538,15 +1523,13 @@ Public Class LSActions
 
     Public Shared Function LocalFile_SendStart(ByVal uConnection As OMConnection, ByVal strData As String) As Boolean
 
-        Dim stringSeparators As String = "|"
-        Dim stringArray = Split(strData, ";")(0).Split(CChar(stringSeparators))
+        Dim stringArray = Split(strData, ";")(0).Split("|"c)
 
 
         Dim fri As FileRouter = Nothing
 
         Try
 
-            Dim sLSUid As String = stringArray(0)
             Dim fileKey As String = stringArray(1)
 
             Dim CUser As LSUser = LSUserCollection.GetUser(stringArray(0))
@@ -1574,7 +1557,6 @@ Public Class LSActions
                 uConnection.Send("Transfer failed!")
                 uConnection.CloseConnection()
                 AnonymousConnections.Remove(uConnection.AnonymousConnectionId)
-                uConnection = Nothing
                 Return False
 
             End If
@@ -1666,15 +1648,15 @@ Public Class LSActions
     Public Shared Function LSPack(ByVal dest As String, ByVal bmsg() As Byte) As Byte()
 
         Dim bdest() As Byte = StringToBytes(dest)
-        Dim s1 As UInt16 = bdest.Length
-        Dim s2 As UInt16 = bmsg.Length
+        Dim destLen As UInt16 = bdest.Length
+        Dim msgLen As UInt16 = bmsg.Length
 
-        Dim bdata(CUShort(s1 + s2) + 1) As Byte
+        Dim bdata(CUShort(destLen + msgLen) + 1) As Byte
         Dim pos As UInt16 = 0
 
-        bdata(pos) = Convert.ToByte((s1 And &HFF00) >> 8)
+        bdata(pos) = Convert.ToByte((destLen And &HFF00) >> 8)
         pos += 1
-        bdata(pos) = Convert.ToByte(s1 And &HFF)
+        bdata(pos) = Convert.ToByte(destLen And &HFF)
         pos += 1
 
         Buffer.BlockCopy(bdest, 0, bdata, pos, bdest.Length)
@@ -1773,8 +1755,7 @@ Public Class LSActions
         Dim fileInfos() As FileInfo
         Dim isMsgPresent As Boolean = False
         Dim dirInfo As DirectoryInfo
-        Dim aSepPro As String
-        Dim i As Int16
+        Dim sep As String
         Dim key As String
         Dim fileInfo As FileInfo
         Dim offPath As String
@@ -1785,8 +1766,8 @@ Public Class LSActions
 
         Try
 
-            aSepPro = "@"
-            name = u.User_Name & aSepPro & u.Host_Name
+            sep = "@"
+            name = u.User_Name & sep & u.Host_Name
             offPath = ""
 
             If Not GetOfflineUserDirectory(name, u.Display_Name, offPath) Then Exit Sub
@@ -1815,7 +1796,6 @@ Public Class LSActions
 
                                     If fileNameArray.Length > 1 Then
                                         isMsgPresent = True
-                                        i += 1S
 
                                         key = "O" & fileInfos.Length & "~" & u.L_Id & "~" & u.User_Id & "0" ' key = O2~2~1010110
                                         fri = New FileRouter(u, key, AddressOf SendOfflineFileToLU)
@@ -1991,32 +1971,32 @@ Public Class LSActions
 
     Private Shared Function SendOfflineFileToLU(ByVal s As OMUser.User, ByVal from As OMUser.User, ByVal dest As String, ByVal fileKey As String, ByVal trans_event As FileRouter.Transfer_Event) As Boolean
         Dim filePath As String
-        Dim startSending As Boolean
+        Dim cannotSend As Boolean
         Dim totLen As Int64
 
         Try
             If trans_event = FileRouter.Transfer_Event.SEND_ACCEPT Then
                 Dim fri As FileRouter = Nothing
 
-                Dim s2 As LSUser = LSUserCollection.GetUser(CInt(dest))
+                Dim toUser As LSUser = LSUserCollection.GetUser(CInt(dest))
 
-                If (s2 Is Nothing) Then
-                    startSending = True
+                If (toUser Is Nothing) Then
+                    cannotSend = True
                 End If
 
-                If s2 IsNot Nothing Then fri = s2.GetFileRouter(fileKey)
+                If toUser IsNot Nothing Then fri = toUser.GetFileRouter(fileKey)
 
                 If fri Is Nothing Then
-                    startSending = True
+                    cannotSend = True
                 End If
 
                 If fri IsNot Nothing Then filePath = fri.FileName
 
                 If Not File.Exists(filePath) Then
-                    startSending = True
+                    cannotSend = True
                 End If
 
-                If startSending Then Exit Function
+                If cannotSend Then Exit Function
 
                 Dim sData() As Byte, i As Int64, remLen As Integer
                 Dim mb_len As Integer = 1019
@@ -2039,8 +2019,6 @@ Public Class LSActions
 
                                 remLen = CInt(totLen Mod mb_len)
 
-                                ReDim sData(remLen - 1)
-
                                 sData = reader.ReadBytes(remLen)
                                 fri.sendtoSingleUser(
                                     FPack(sData, pos))
@@ -2061,9 +2039,9 @@ Public Class LSActions
                 Dim msg As String = String.Format("[File: {0} - {1}KB]", fileData(6), totLen)
                 ThreadPool.QueueUserWorkItem(
                     AddressOf ChatLog, New LogMessage With {
-                        .UserName = String.Format("{0}@{1}", s2.User_Name, s2.Host_Name),
+                        .UserName = String.Format("{0}@{1}", toUser.User_Name, toUser.Host_Name),
                         .FromName = fileData(0),
-                        .ToName = s2.Display_Name,
+                        .ToName = toUser.Display_Name,
                         .Message = msg})
 
             ElseIf trans_event = FileRouter.Transfer_Event.SEND_REJECT Then
@@ -2088,8 +2066,6 @@ Public Class LSActions
                 gCSCon.SendToCS(5, d, Convert.ToChar(124) & msg)
 
             Else
-
-                tempfri = Nothing
 
                 tempfri = u.GetFileRouter(msg)
 
