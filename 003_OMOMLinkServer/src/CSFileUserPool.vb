@@ -3,7 +3,7 @@ Imports OM.OMCommon
 
 Public Class CSFileUserPool
 
-    Private Shared _writeQueue As New Queue(Of CSFileUser)
+    Private Shared _readyConnections As New Queue(Of CSFileUser)
     Private Shared _waitCollection As New SafeList(Of CSFileUser)
 
     Private Shared ReadOnly _lock As New Object
@@ -23,13 +23,12 @@ Public Class CSFileUserPool
                 End If
 
 
-                _writeQueue.Enqueue(c)
+                _readyConnections.Enqueue(c)
 
-                If _writeQueue.Count > Constants.gMAX_POOL_CONNECTIONS Then
-                    Dim cw = _writeQueue.Dequeue()
+                If _readyConnections.Count > Constants.gMAX_POOL_CONNECTIONS Then
+                    Dim cw = _readyConnections.Dequeue()
                     If Not cw Is Nothing Then
                         cw.CloseConnection()
-                        cw = Nothing
                     End If
                 End If
 
@@ -50,14 +49,12 @@ Public Class CSFileUserPool
         SyncLock (_lock)
 
             Try
-                If _writeQueue.Count > 0 Then
+                If _readyConnections.Count > 0 Then
 
-                    Dim u = _writeQueue.Dequeue()
+                    Dim u = _readyConnections.Dequeue()
                     If u.isConnected Then Return u
 
-                    u = Nothing
-
-                    If _writeQueue.Count > 0 Then
+                    If _readyConnections.Count > 0 Then
                         Return Pull()
                     End If
 

@@ -50,15 +50,15 @@ Public Class FileRouterLS
     End Sub
 
     Public Sub AddFromCSFileConnection()
-        Dim CStoFileConnection As New CSAXConnection
-        CStoFileConnection.TransferMode = CSAXConnection.TransMode.FROM_CS
-        CStoFileConnection.Pooling = True
+        Dim CSFromFileConnection As New CSAXConnection
+        CSFromFileConnection.TransferMode = CSAXConnection.TransMode.FROM_CS
+        CSFromFileConnection.Pooling = True
         If IsValidFilePacket Then
-            CStoFileConnection.MaxCSConnections = 1
-            CStoFileConnection.IsValidFilePacket = True
+            CSFromFileConnection.MaxCSConnections = 1
+            CSFromFileConnection.IsValidFilePacket = True
         End If
-        AddHandler CStoFileConnection.Connected, AddressOf onConnectedFrom
-        CStoFileConnection.Connect()
+        AddHandler CSFromFileConnection.Connected, AddressOf onConnectedFrom
+        CSFromFileConnection.Connect()
     End Sub
 
     Private Sub onConnectedFrom(s As User)
