@@ -9,7 +9,7 @@ Public Class WinListener
     Inherits Listener
 
     Private _socket As Socket
-    Private _p As OMConnection.ProcessAnonymousDataDeligate
+    Private _processAnonymousData As OMConnection.ProcessAnonymousDataDeligate
     Private _forWeb As Boolean = False
     Private _validate As ValidateDeligate
     Private _ipEndPt As IPEndPoint
@@ -22,7 +22,7 @@ Public Class WinListener
 
         Try
             _ipEndPt = ipEndPt
-            _p = processAnonymousData
+            _processAnonymousData = processAnonymousData
             _validate = v
             _forWeb = ForWeb
 
@@ -63,7 +63,7 @@ Public Class WinListener
         Try
             ' The WinSocket constructor starts receiving at once. The next accept is armed
             ' before validation, so a refused client never holds up new ones.
-            Dim s As New WinSocket(_socket.EndAccept(ar), _p, _pool)
+            Dim s As New WinSocket(_socket.EndAccept(ar), _processAnonymousData, _pool)
             _socket.BeginAccept(AddressOf WinSocketClientConnect, _socket)
             If _validate IsNot Nothing Then
                 ' A refused client gets an error message and is closed. It is never added to
@@ -119,7 +119,7 @@ Public Class WinListener
                     ' If the socket has been cleared, StartListen rebuilds it, which also
                     ' creates a new pool.
                     If _socket Is Nothing Then
-                        StartListen(_ipEndPt, _p, _validate, _forWeb)
+                        StartListen(_ipEndPt, _processAnonymousData, _validate, _forWeb)
                     Else
                         _socket.BeginAccept(AddressOf WinSocketClientConnect, _socket)
                     End If
@@ -135,7 +135,7 @@ Public Class WinListener
     ''' </summary>
     Private Sub WinSocketWebClientConnect(ByVal ar As IAsyncResult)
         Try
-            Dim s As New WinSocket(_socket.EndAccept(ar), _p, _pool)
+            Dim s As New WinSocket(_socket.EndAccept(ar), _processAnonymousData, _pool)
         Catch ex As Exception
             OMCommon.Func.AppendFile("*** Error on WinSocketWebClientConnect: " & ex.Message)
         End Try

@@ -50,22 +50,22 @@ Public Class WinSocket
 
     Private Sub ReceiveCallBack(ByVal asyn As IAsyncResult)
 
-        Dim it As Integer
+        Dim count As Integer
         Try
             If _connection Is Nothing Then
                 Exit Sub
             End If
 
             Dim m = CType(asyn.AsyncState, OMCommon.Message)
-            it = _connection.EndReceive(asyn)
-            ' Exactly it bytes are copied out so the pooled buffer can be reused. When it is 0
+            count = _connection.EndReceive(asyn)
+            ' Exactly count bytes are copied out so the pooled buffer can be reused. When count is 0
             ' the upper bound is -1, which gives an empty array.
-            Dim buffer(If(it > 0, it, 0) - 1) As Byte
+            Dim buffer(If(count > 0, count, 0) - 1) As Byte
             If recvBuffer IsNot Nothing AndAlso Not recvBuffer.IsDisposed Then
-                If it > 0 Then
-                    recvBuffer.CopyTo(buffer, 0, it)
+                If count > 0 Then
+                    recvBuffer.CopyTo(buffer, 0, count)
                     m.Buffer = buffer
-                    m.Length = it
+                    m.Length = count
                     ReceiveCallBackProcessing(m)
                 End If
                 ' A buffer larger than 1024 is released after each receive, so ReceiveBegin
@@ -76,11 +76,11 @@ Public Class WinSocket
                 ReceiveBegin()
             End If
         Catch ex As Exception
-            it = 0
+            count = 0
         End Try
-        ' it is 0 when the peer closed the connection, or when EndReceive or the handler of the
+        ' count is 0 when the peer closed the connection, or when EndReceive or the handler of the
         ' data threw. Either way the connection is closed and a disconnect is raised.
-        If it = 0 Then
+        If count = 0 Then
             CloseConnection()
             RaiseEvent_Disconnected(Nothing)
         End If
@@ -157,8 +157,8 @@ Public Class WinSocket
             If _connection.Connected = True Then
                 ' The count is read with the add, under one lock, so only a caller that found
                 ' the queue empty starts the send chain. Later messages are sent from SendCallBack.
-                Dim p = WriteQueueAdd(m, 1024)
-                If p = 0 Then
+                Dim queued = WriteQueueAdd(m, 1024)
+                If queued = 0 Then
                     'No other messages in the queue, must initiate BeginSend
                     SendFromQueue()
                 End If
@@ -186,19 +186,19 @@ Public Class WinSocket
     End Sub
 
     Private Sub SendCallBackProcessing(ByVal asyn As IAsyncResult)
-        Dim it As Integer
+        Dim count As Integer
         Dim m As OMCommon.Message
         Try
             If _connection Is Nothing Then
                 Exit Sub
             End If
             m = CType(asyn.AsyncState, OMCommon.Message)
-            it = _connection.EndSend(asyn)
+            count = _connection.EndSend(asyn)
             ' After a partial send, the rest of the same message is sent before the next one
             ' is pulled, which keeps bytes in order. For example, with 300 remaining and 200
             ' sent, Offset advances by 200 and the send resumes.
-            If it < m.Remaining Then
-                m.Offset += it
+            If count < m.Remaining Then
+                m.Offset += count
                 SendBegin(m)
             Else
                 SendFromQueue()
