@@ -46,11 +46,11 @@ Friend Class MainListener
 
             ' A pipe failure is only printed, so the server still starts without a status pipe.
             Try
-                Dim secAttr As Integer = &H80000003
+                Dim openMode As Integer = &H80000003
                 Dim pipeMode As Integer = 6
                 Dim pipeName As String
                 pipeName = "\\.\pipe\OutlookMessengerLS"
-                _hPipe = modNamedPipe.CreateNamedPipe(pipeName, secAttr, pipeMode, 10, 10000, 2000, 10000, IntPtr.Zero)
+                _hPipe = modNamedPipe.CreateNamedPipe(pipeName, openMode, pipeMode, 10, 10000, 2000, 10000, IntPtr.Zero)
                 _pipeThread = New Thread(AddressOf PipeServer)
                 _pipeThread.Start()
             Catch ex As Exception
@@ -169,7 +169,7 @@ Friend Class MainListener
     ''' of 0 ends the loop.
     ''' </summary>
     Private Shared Sub PipeServer()
-        Dim lpMode As Integer
+        Dim replyLen As Integer
         Dim bin(10) As Byte
         Dim cbReplyBytes As Integer
         Dim hr As Integer
@@ -182,15 +182,15 @@ Friend Class MainListener
                 cbReplyBytes = 0
                 bin = System.Text.Encoding.ASCII.GetBytes(Left(_LSStatus + "<D>" + _CSStatus, 1023))
                 ' /* read the data from the pipe */
-                hr = modNamedPipe.ReadFile(_hPipe, lpMode, Len(lpMode), cbReplyBytes, 0)
-                If lpMode > bin.Length Then lpMode = bin.Length
+                hr = modNamedPipe.ReadFile(_hPipe, replyLen, Len(replyLen), cbReplyBytes, 0)
+                If replyLen > bin.Length Then replyLen = bin.Length
                 ' /* write the reply in bin to the pipe. cbReplyBytes contains the number of bytes written to the pipe */
-                hr = modNamedPipe.WriteFile(_hPipe, bin(0), lpMode, cbReplyBytes, 0)
+                hr = modNamedPipe.WriteFile(_hPipe, bin(0), replyLen, cbReplyBytes, 0)
                 ' /* flush the pipe and make sure all data was written */
                 hr = modNamedPipe.FlushFileBuffers(_hPipe)
                 ' /* disconnect from the client */
                 hr = modNamedPipe.DisconnectNamedPipe(_hPipe)
-            Loop Until lpMode = 0
+            Loop Until replyLen = 0
         Catch ex As Exception
             AppendFile("*** Error in PipeServer: " + ex.Message)
         End Try
