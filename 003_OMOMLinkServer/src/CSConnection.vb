@@ -882,7 +882,7 @@ Public Class CSConnection
 
         ret(dataPointer) = Convert.ToByte((CInt(msglen + 1) And 65280) >> 8)
         dataPointer += 1
-        ret(dataPointer) = Convert.ToByte((CInt(msglen + 1) And 255))
+        ret(dataPointer) = Convert.ToByte(CInt(msglen + 1) And 255)
         dataPointer += 1
         ret(dataPointer) = cmd    'send raw chat flag which the flag is <26
         dataPointer += 1

@@ -279,7 +279,7 @@ Public Class LSActions
 
                 details = Collect_Remote_Users(CUser)
                 If (details <> "") Then
-                    CUser.Send((Convert.ToChar(13) & details))
+                    CUser.Send(Convert.ToChar(13) & details)
                 End If
             End If
 
@@ -540,7 +540,7 @@ Public Class LSActions
 
             'send msg to all other local users
             SendGroupMsg(CUser.User_Id,
-                         (Convert.ToChar(flag) & data))
+                         Convert.ToChar(flag) & data)
 
             NameChanging_Process = True
 
